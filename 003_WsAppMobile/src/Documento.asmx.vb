@@ -398,6 +398,224 @@ Salir:
         Return "OK"
     End Function
 
+    <WebMethod(Description:="Recibe una tabla (ORDEN_COMPRA, GASTO_REGISTRO, CHEQUE o vacía para todas) y devuelve los documentos pendientes de autorizar")> _
+    Public Function GetListaAutorizaciones(ByVal ServerName As String, ByVal Empresa As String, ByVal Usuario As String, ByVal Password As String, ByVal Tabla As String) As String
+        Dim JsonString As String
+        Dim oList As List(Of Autorizacion)
+        Dim mTipo As eTipoMensaje
+
+        Try
+
+            If ServerName Is Nothing Then
+                nError = 2100
+                JsonString = RespuestaJSON("SERVIDOR INCORRECTO", eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            If ServerName.Trim = "" Then
+                nError = 2101
+                JsonString = RespuestaJSON("SERVIDOR INCORRECTO", eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            If Empresa Is Nothing Then
+                nError = 2100
+                JsonString = RespuestaJSON("EMPRESA INCORRECTA", eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            If Empresa.Trim = "" Then
+                nError = 2101
+                JsonString = RespuestaJSON("EMPRESA INCORRECTA", eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            If Usuario Is Nothing Then
+                nError = 2100
+                JsonString = RespuestaJSON("USUARIO INCORRECTO", eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            If Usuario.Trim = "" Then
+                nError = 2101
+                JsonString = RespuestaJSON("USUARIO INCORRECTO", eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            If Password Is Nothing Then
+                nError = 2100
+                JsonString = RespuestaJSON("PASSWORD INCORRECTO", eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            If Password.Trim = "" Then
+                nError = 2101
+                JsonString = RespuestaJSON("PASSWORD INCORRECTO", eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            'LOGIA DEL PROCESO
+
+            If Not Conexion(ServerName, Empresa) Then
+                JsonString = RespuestaJSON(sError, eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            ' Listar_Autorizaciones revisa el permiso y la restricción de cada transacción (CO001, AG008, TS018)
+            If Not ERP_Login(Usuario, Password, Empresa, "") Then
+                If nError = 0 Then
+                    nError = 3000
+                    sError = "SINACCESO"
+                End If
+                JsonString = RespuestaJSON(sError, eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            JsonString = ""
+            oList = Listar_Autorizaciones(Tabla)
+
+            Call Cerrar_Conexion(True)
+
+            If oList Is Nothing Then
+                mTipo = eTipoMensaje.tError
+                If nError = 3002 Then
+                    mTipo = eTipoMensaje.tInformacion
+                End If
+                JsonString = RespuestaJSON(sError, mTipo, nError)
+                GoTo Salir
+            End If
+
+            JsonString = RespuestaJSON(sError, eTipoMensaje.tInformacion, nError, oList)
+
+        Catch ex As Exception
+            nError = 100
+            JsonString = RespuestaJSON("GetListaAutorizaciones(); " & ex.Message, eTipoMensaje.tError, nError)
+        End Try
+
+Salir:
+        Context.Response.Clear()
+        Context.Response.ContentType = "application/json"
+        Context.Response.AddHeader("content-disposition", "attachment; filename=export.json")
+        Context.Response.Flush()
+        Context.Response.Write(JsonString)
+        Context.Response.End()
+
+        Return "OK"
+    End Function
+
+    <WebMethod(Description:="Autoriza (Autorizado = true) o cancela (false) un documento pendiente de autorizar de la tabla ORDEN_COMPRA, GASTO_REGISTRO o CHEQUE")> _
+    Public Function Autorizar(ByVal ServerName As String, ByVal Empresa As String, ByVal Usuario As String, ByVal Password As String, ByVal Tabla As String, ByVal Documento As String, ByVal Autorizado As Boolean) As String
+        Dim JsonString As String
+        Dim bAutorizo As Boolean
+
+        Try
+
+            If ServerName Is Nothing Then
+                nError = 2100
+                JsonString = RespuestaJSON("SERVIDOR INCORRECTO", eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            If ServerName.Trim = "" Then
+                nError = 2101
+                JsonString = RespuestaJSON("SERVIDOR INCORRECTO", eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            If Empresa Is Nothing Then
+                nError = 2100
+                JsonString = RespuestaJSON("EMPRESA INCORRECTA", eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            If Empresa.Trim = "" Then
+                nError = 2101
+                JsonString = RespuestaJSON("EMPRESA INCORRECTA", eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            If Usuario Is Nothing Then
+                nError = 2100
+                JsonString = RespuestaJSON("USUARIO INCORRECTO", eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            If Usuario.Trim = "" Then
+                nError = 2101
+                JsonString = RespuestaJSON("USUARIO INCORRECTO", eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            If Password Is Nothing Then
+                nError = 2100
+                JsonString = RespuestaJSON("PASSWORD INCORRECTO", eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            If Password.Trim = "" Then
+                nError = 2101
+                JsonString = RespuestaJSON("PASSWORD INCORRECTO", eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            If Documento Is Nothing Then
+                nError = 2100
+                JsonString = RespuestaJSON("DOCUMENTO INCORRECTO", eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            If Documento.Trim = "" Then
+                nError = 2101
+                JsonString = RespuestaJSON("DOCUMENTO INCORRECTO", eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            'LOGIA DEL PROCESO
+
+            If Not Conexion(ServerName, Empresa) Then
+                JsonString = RespuestaJSON(sError, eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            ' Autoriza revisa el permiso y la restricción de la transacción de la tabla (CO001, AG008, TS018)
+            If Not ERP_Login(Usuario, Password, Empresa, "") Then
+                If nError = 0 Then
+                    nError = 3000
+                    sError = "SINACCESO"
+                End If
+                JsonString = RespuestaJSON(sError, eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            JsonString = ""
+            bAutorizo = Autoriza(Tabla, Documento, Autorizado)
+
+            Call Cerrar_Conexion(True)
+
+            If Not bAutorizo Then
+                JsonString = RespuestaJSON(sError, eTipoMensaje.tError, nError)
+                GoTo Salir
+            End If
+
+            nError = 3000
+            JsonString = RespuestaJSON(IIf(Autorizado, "AUTORIZADO", "CANCELADO"), eTipoMensaje.tInformacion, nError)
+
+        Catch ex As Exception
+            nError = 100
+            JsonString = RespuestaJSON("Autorizar(); " & ex.Message, eTipoMensaje.tError, nError)
+        End Try
+
+Salir:
+        Context.Response.Clear()
+        Context.Response.ContentType = "application/json"
+        Context.Response.AddHeader("content-disposition", "attachment; filename=export.json")
+        Context.Response.Flush()
+        Context.Response.Write(JsonString)
+        Context.Response.End()
+
+        Return "OK"
+    End Function
+
     Private Enum eTipoMensaje
         tError = 0
         tAdvertencia = 1

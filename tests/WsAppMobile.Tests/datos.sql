@@ -1,0 +1,68 @@
+USE Seguridad
+GO
+-- Datos de prueba de WsAppMobile: base de seguridad y dos empresas (MOVIL_NORTE: productos y autorizaciones
+-- que se resuelven; MOVIL_SUR: documentos que sólo se listan). MOVIL_CENTRO está en Empresas pero no tiene base.
+-- Contraseñas (cifradas en Operadores.Clave): ADMIN Admin.2024, VENDEDOR Ventas.2024, COMPRADOR Compras.2024.
+INSERT INTO Empresas (Clave, Descripcion) VALUES ('01', 'MOVIL_NORTE')
+INSERT INTO Empresas (Clave, Descripcion) VALUES ('02', 'MOVIL_SUR')
+INSERT INTO Empresas (Clave, Descripcion) VALUES ('03', 'MOVIL_CENTRO')
+INSERT INTO Perfiles (Clave, Nivel) VALUES ('ADMIN', 9)
+INSERT INTO Perfiles (Clave, Nivel) VALUES ('VENTAS', 1)
+INSERT INTO Perfiles (Clave, Nivel) VALUES ('COMPRAS', 2)
+INSERT INTO Operadores (Operador, Nombre, Zona, Sucursal, Almacen, EasyAccess, Idioma, Clave, Perfil) VALUES ('ADMIN', 'ADMINISTRADOR', 'NTE', '01,02', '01', 'NO', 'ES', 'D10,,hud]p', 'ADMIN')
+INSERT INTO Operadores (Operador, Nombre, Zona, Sucursal, Almacen, EasyAccess, Idioma, Clave, Perfil) VALUES ('VENDEDOR', 'VENDEDOR DE MOSTRADOR', 'NTE', '01', '02', 'NO', 'ES', '/0/!9#yb_rw', 'VENTAS')
+INSERT INTO Operadores (Operador, Nombre, Zona, Sucursal, Almacen, EasyAccess, Idioma, Clave, Perfil) VALUES ('COMPRADOR', 'COMPRADOR', 'NTE', '', '01', 'NO', 'ES', 'B&0%(54f]tyi', 'COMPRAS')
+INSERT INTO Permisos (Perfil, Empresa, Menu, Estado) SELECT 'ADMIN', e.Clave, m.Menu, 'AC' FROM Empresas e, (SELECT '0000' AS Menu UNION ALL SELECT 'RPEX008' UNION ALL SELECT 'CO001' UNION ALL SELECT 'AG008' UNION ALL SELECT 'TS018') m WHERE e.Clave IN ('01', '02')
+INSERT INTO Restricciones (Perfil, Empresa, Menu, Restriccion) SELECT 'ADMIN', e.Clave, m.Menu, 'CHPXA' FROM Empresas e, (SELECT 'CO001' AS Menu UNION ALL SELECT 'AG008' UNION ALL SELECT 'TS018') m WHERE e.Clave IN ('01', '02')
+INSERT INTO Permisos (Perfil, Empresa, Menu, Estado) VALUES ('VENTAS', '01', '0000', 'AC')
+INSERT INTO Permisos (Perfil, Empresa, Menu, Estado) VALUES ('VENTAS', '01', 'RPEX008', 'AC')
+INSERT INTO Permisos (Perfil, Empresa, Menu, Estado) VALUES ('COMPRAS', '01', '0000', 'AC')
+INSERT INTO Permisos (Perfil, Empresa, Menu, Estado) VALUES ('COMPRAS', '01', 'CO001', 'AC')
+GO
+USE MOVIL_NORTE
+GO
+INSERT INTO Categoria VALUES ('C1', 'FERRETERIA')
+INSERT INTO Departamento VALUES ('D1', 'TORNILLERIA')
+INSERT INTO Marca VALUES ('M1', 'ACME')
+INSERT INTO Linea VALUES ('L1', 'ACERO')
+INSERT INTO Familia VALUES ('F1', 'SUJECION')
+INSERT INTO SubFamilia VALUES ('S1', 'ROSCADOS')
+INSERT INTO Producto VALUES ('P001', 'TORNILLO HEXAGONAL 1/4', '7500000000011', '01', 'C1', 'D1', 'M1', 'L1', 'F1', 'S1', 'PZA')
+INSERT INTO Producto VALUES ('P002', 'TORNILLO PARA MADERA 1/2', '7500000000028', '01', 'C1', 'D1', 'M1', 'L1', 'F1', 'S1', 'PZA')
+INSERT INTO Producto VALUES ('P003', 'TUERCA HEXAGONAL 1/4', '7500000000035', '01', 'C1', 'D1', 'M1', 'L1', 'F1', 'S1', 'PZA')
+INSERT INTO Producto VALUES ('P099', 'TORNILLO SERVICIO DE INSTALACION', '', '99', 'C1', 'D1', 'M1', 'L1', 'F1', 'S1', 'SRV')
+INSERT INTO Sucursal VALUES ('01', 'MATRIZ')
+INSERT INTO Sucursal VALUES ('02', 'SUCURSAL SUR')
+INSERT INTO Almacen VALUES ('01', '01', 'GENERAL')
+INSERT INTO Almacen VALUES ('01', '02', 'MOSTRADOR')
+INSERT INTO Almacen VALUES ('02', '01', 'GENERAL SUR')
+INSERT INTO Existencia VALUES ('01', '01', 'P001', 150.5, 'PZA', 0, '', 2.5, 376.25, 2.6)
+INSERT INTO Existencia VALUES ('02', '01', 'P001', 30, 'PZA', 0, '', 2.5, 75, 2.6)
+INSERT INTO Existencia VALUES ('01', '01', 'P002', 12, 'PZA', 0, '', 1.1, 13.2, 1.2)
+INSERT INTO Orden_Compra (Oc_Folio, Oc_Comentario, Es_Cve_Estado, Oper_Alta) VALUES ('OC-A1', 'TORNILLOS PARA STOCK', 'PXA', 'COMPRADOR')
+INSERT INTO Orden_Compra (Oc_Folio, Oc_Comentario, Es_Cve_Estado, Oper_Alta) VALUES ('OC-C1', 'PEDIDO DUPLICADO', 'PXA', 'COMPRADOR')
+INSERT INTO Gasto_Registro (Gr_Folio, Gr_Comentario, Gr_Importe, Gr_Genera_Cxp, Es_Cve_Estado, Oper_Alta) VALUES ('GR-A1', 'RENTA DE BODEGA', 1500, 'SI', 'PXA', 'ADMIN')
+INSERT INTO Gasto_Registro (Gr_Folio, Gr_Comentario, Gr_Importe, Gr_Genera_Cxp, Es_Cve_Estado, Oper_Alta) VALUES ('GR-C1', 'COMIDA', 300, 'NO', 'PXA', 'ADMIN')
+INSERT INTO Tipo_Cheque VALUES ('CH', '02')
+INSERT INTO Tipo_Cheque VALUES ('TR', '05')
+INSERT INTO Tipo_Cheque VALUES ('EF', '01')
+INSERT INTO Cheque (Ch_Folio, Tc_Cve_Tipo_Cheque, Ch_Concepto, Ch_Fecha, Ch_Importe, Ch_Transferencia, Ch_Aplicar, Ch_Firme, Es_Cve_Estado, Oper_Alta) VALUES ('CH-A1', 'CH', 'ANTICIPO DE VIAJE', '2024-05-10', 800, 'NO', 'SI', 'SI', 'PXA', 'ADMIN')
+INSERT INTO Cheque (Ch_Folio, Tc_Cve_Tipo_Cheque, Ch_Concepto, Ch_Fecha, Ch_Importe, Ch_Transferencia, Ch_Aplicar, Ch_Firme, Es_Cve_Estado, Oper_Alta) VALUES ('CH-T1', 'TR', 'PAGO A PROVEEDOR', '2024-05-11', 2500, 'SI', 'SI', 'NO', 'PXA', 'ADMIN')
+INSERT INTO Cheque (Ch_Folio, Tc_Cve_Tipo_Cheque, Ch_Concepto, Ch_Fecha, Ch_Importe, Ch_Transferencia, Ch_Aplicar, Ch_Firme, Es_Cve_Estado, Oper_Alta) VALUES ('CH-C1', 'CH', 'CHEQUE MAL EMITIDO', '2024-05-12', 100, 'NO', 'NO', 'NO', 'PXA', 'ADMIN')
+INSERT INTO Cheque (Ch_Folio, Tc_Cve_Tipo_Cheque, Ch_Concepto, Ch_Fecha, Ch_Importe, Ch_Transferencia, Ch_Aplicar, Ch_Firme, Es_Cve_Estado, Oper_Alta) VALUES ('CH-N1', 'EF', 'REPOSICION DE CAJA', '2024-05-13', 50, 'NO', 'NO', 'NO', 'PXA', 'ADMIN')
+INSERT INTO Cheque (Ch_Folio, Tc_Cve_Tipo_Cheque, Ch_Concepto, Ch_Fecha, Ch_Importe, Ch_Transferencia, Ch_Aplicar, Ch_Firme, Es_Cve_Estado, Oper_Alta) VALUES ('CH-X1', 'CH', 'YA AUTORIZADO', '2024-05-14', 70, 'NO', 'NO', 'NO', 'AC', 'ADMIN')
+INSERT INTO Cheque_x_Aplicar VALUES ('CH-A1', 'GC-1')
+INSERT INTO Gasto_x_Comprobar VALUES ('GC-1', 'AC')
+INSERT INTO Solicitud_Cheque VALUES ('SL-1', 'CH-A1', 'AC')
+INSERT INTO Solicitud_Cheque VALUES ('SL-2', 'CH-T1', 'AC')
+GO
+USE MOVIL_SUR
+GO
+INSERT INTO Orden_Compra (Oc_Folio, Oc_Comentario, Es_Cve_Estado, Oper_Alta) VALUES ('OC-2', 'PAPELERIA', 'PXA', 'COMPRADOR')
+INSERT INTO Orden_Compra (Oc_Folio, Oc_Comentario, Es_Cve_Estado, Oper_Alta) VALUES ('OC-1', 'LIMPIEZA', 'PXA', 'COMPRADOR')
+INSERT INTO Orden_Compra (Oc_Folio, Oc_Comentario, Es_Cve_Estado, Oper_Alta) VALUES ('OC-3', 'YA AUTORIZADA', 'AC', 'COMPRADOR')
+INSERT INTO Gasto_Registro (Gr_Folio, Gr_Comentario, Gr_Importe, Gr_Genera_Cxp, Es_Cve_Estado, Oper_Alta) VALUES ('GR-1', 'VIATICOS', 900, 'NO', 'PXA', 'ADMIN')
+INSERT INTO Tipo_Cheque VALUES ('CH', '02')
+INSERT INTO Cheque (Ch_Folio, Tc_Cve_Tipo_Cheque, Ch_Concepto, Ch_Fecha, Ch_Importe, Es_Cve_Estado, Oper_Alta) VALUES ('CH-1', 'CH', 'PAGO DE LUZ', '2024-05-10', 1200, 'PXA', 'ADMIN')
+INSERT INTO Cheque (Ch_Folio, Tc_Cve_Tipo_Cheque, Ch_Concepto, Ch_Fecha, Ch_Importe, Es_Cve_Estado, Oper_Alta) VALUES ('CH-2', 'CH', 'CANCELADO', '2024-05-10', 10, 'CA', 'ADMIN')
+GO
