@@ -98,22 +98,22 @@ Partial Public Class Documento
             Dim sTipo As String
 
             'OBTENEMOS USUARIO Y PASSWORD 
-            sUsuario = Attr.Item("Usuario").Value
-            sPassword = Attr.Item("Password").Value
+            sUsuario = Attr("Usuario").Value
+            sPassword = Attr("Password").Value
             sLog = sLog & "Recupera usuario y password  OK" & vbCrLf
             Paso = 4
 
             'OBTENEMOS LA EMPRESA DONDE SE PROCESARA EL DOCUMENTO
             sEmpresa = ""
             If Attr.GetNamedItem("Empresa") IsNot Nothing Then
-                sEmpresa = Attr.Item("Empresa").Value
+                sEmpresa = Attr("Empresa").Value
                 If sEmpresa = "{EMPRESA}" Then sEmpresa = ""
             End If
             sLog = sLog & "Valida nodo Empresa OK" & vbCrLf
             Paso = 5
 
             'OBTENEMOS EL TIPO DE DOCUMENTO 
-            sTipo = Attr.Item("Tipo").Value
+            sTipo = Attr("Tipo").Value
             sComprobante = ""        'LIMPIAMOS LA VARIABLE DE COMPROBANTE
             sLog = sLog & "Obtiene tipo de documento OK" & vbCrLf
             Paso = 6
@@ -321,11 +321,11 @@ Partial Public Class Documento
             Dim sEmpresa As String
             Dim sTipo As String
 
-            sTipo = Attr.Item("Tipo").Value
+            sTipo = Attr("Tipo").Value
 
             sEmpresa = ""
             If Attr.GetNamedItem("Empresa") IsNot Nothing Then
-                sEmpresa = Attr.Item("Empresa").Value
+                sEmpresa = Attr("Empresa").Value
                 If sEmpresa = "{EMPRESA}" Then sEmpresa = ""
             End If
 
@@ -405,9 +405,9 @@ Partial Public Class Documento
             Dim sTablaMovimiento As String
             Dim Importe As Decimal
 
-            sUsuario = Attr.Item("Usuario").Value
-            sPassword = Attr.Item("Password").Value
-            sTipo = Attr.Item("Tipo").Value
+            sUsuario = Attr("Usuario").Value
+            sPassword = Attr("Password").Value
+            sTipo = Attr("Tipo").Value
             sComprobante = ""        'LIMPIAMOS LA VARIABLE DE COMPROBANTE
 
             'ABRIMOS UNA CONEXION
@@ -540,9 +540,9 @@ Partial Public Class Documento
             Dim sPassword As String
             Dim sCatalogo As String
 
-            sUsuario = Attr.Item("Usuario").Value
-            sPassword = Attr.Item("Password").Value
-            sCatalogo = Attr.Item("Catalogo").Value.ToUpper()
+            sUsuario = Attr("Usuario").Value
+            sPassword = Attr("Password").Value
+            sCatalogo = Attr("Catalogo").Value.ToUpper()
 
             If Trim(sCatalogo) = "" Then
                 nError = 604
@@ -594,10 +594,10 @@ Partial Public Class Documento
             Dim sCatalogo As String
             Dim sClave As String
 
-            sUsuario = Attr.Item("Usuario").Value
-            sPassword = Attr.Item("Password").Value
-            sCatalogo = Attr.Item("Catalogo").Value.ToUpper
-            sClave = Attr.Item("Clave").Value.ToUpper
+            sUsuario = Attr("Usuario").Value
+            sPassword = Attr("Password").Value
+            sCatalogo = Attr("Catalogo").Value.ToUpper
+            sClave = Attr("Clave").Value.ToUpper
 
             If Trim(sCatalogo) = "" Then
                 nError = 604
@@ -651,10 +651,10 @@ Partial Public Class Documento
             Dim sFormato As String
             Dim sParametros As String
 
-            sUsuario = Attr.Item("Usuario").Value
-            sPassword = Attr.Item("Password").Value
-            sFormato = Attr.Item("Formato").Value.ToUpper()
-            sParametros = Attr.Item("Parametros").Value
+            sUsuario = Attr("Usuario").Value
+            sPassword = Attr("Password").Value
+            sFormato = Attr("Formato").Value.ToUpper()
+            sParametros = Attr("Parametros").Value
             If Trim(sFormato) = "" Then
                 nError = 606
                 Return Respuesta("DEBE ENVIAR LA CLAVE DEL FORMATO", eTipoMensaje.tError, nError)
@@ -1222,9 +1222,9 @@ Partial Public Class Documento
             Dim sPassword As String
             Dim sTipo As String
 
-            sUsuario = Attr.Item("Usuario").Value
-            sPassword = Attr.Item("Password").Value
-            sTipo = Attr.Item("Tipo").Value
+            sUsuario = Attr("Usuario").Value
+            sPassword = Attr("Password").Value
+            sTipo = Attr("Tipo").Value
 
             'ABRIMOS UNA CONEXION
             If Not Conexion() Then Return Respuesta(sError, eTipoMensaje.tError)
@@ -2037,27 +2037,27 @@ Partial Public Class Documento
                 For i = 0 To Encabezados.Count - 1
                     Paso = 20.4
                     Encabezado = Encabezados.Item(i).Attributes
-                    sUDID = Encabezado.Item("UDID").Value
-                    dFecha = CDate(Encabezado.Item("Fecha").Value)
+                    sUDID = Encabezado("UDID").Value
+                    dFecha = CDate(Encabezado("Fecha").Value)
 
                     Paso = 20.5
-                    xPrecio = CDbl(IIf(Encabezado.Item("PrecioPorLitro").Value = Nothing, 0, Encabezado.Item("PrecioPorLitro").Value))
+                    xPrecio = CDbl(IIf(Encabezado("PrecioPorLitro").Value = Nothing, 0, Encabezado("PrecioPorLitro").Value))
                     Paso = 20.6
-                    nCarga = CDbl(IIf(Encabezado.Item("Carga").Value = Nothing, 0, Encabezado.Item("Carga").Value))
+                    nCarga = CDbl(IIf(Encabezado("Carga").Value = Nothing, 0, Encabezado("Carga").Value))
                     Paso = 20.61
-                    nKilometraje = CDbl(IIf(Encabezado.Item("Kilometraje").Value = Nothing, 0, Encabezado.Item("Kilometraje").Value))
+                    nKilometraje = CDbl(IIf(Encabezado("Kilometraje").Value = Nothing, 0, Encabezado("Kilometraje").Value))
                     Paso = 20.62
-                    xRendimiento = CDbl(IIf(Encabezado.Item("Rendimiento").Value = Nothing, 0, Encabezado.Item("Rendimiento").Value))
+                    xRendimiento = CDbl(IIf(Encabezado("Rendimiento").Value = Nothing, 0, Encabezado("Rendimiento").Value))
                     Paso = 20.63
-                    nLitros = CDbl(IIf(Encabezado.Item("Litros").Value = Nothing, 0, Encabezado.Item("Litros").Value))
+                    nLitros = CDbl(IIf(Encabezado("Litros").Value = Nothing, 0, Encabezado("Litros").Value))
                     Paso = 20.64
-                    nDistancia = CDbl(IIf(Encabezado.Item("DistanciaRecorrida").Value = Nothing, 0, Encabezado.Item("DistanciaRecorrida").Value))
+                    nDistancia = CDbl(IIf(Encabezado("DistanciaRecorrida").Value = Nothing, 0, Encabezado("DistanciaRecorrida").Value))
                     Paso = 20.65
-                    nDias = CDbl(IIf(Encabezado.Item("DiasTranscurridos").Value = Nothing, 0, Encabezado.Item("DiasTranscurridos").Value))
+                    nDias = CDbl(IIf(Encabezado("DiasTranscurridos").Value = Nothing, 0, Encabezado("DiasTranscurridos").Value))
                     Paso = 20.66
-                    nLatitud = CDbl(IIf(Encabezado.Item("Latitud").Value = Nothing, 0, Encabezado.Item("Latitud").Value))
+                    nLatitud = CDbl(IIf(Encabezado("Latitud").Value = Nothing, 0, Encabezado("Latitud").Value))
                     Paso = 20.67
-                    nLongitud = CDbl(IIf(Encabezado.Item("Longitud").Value = Nothing, 0, Encabezado.Item("Longitud").Value))
+                    nLongitud = CDbl(IIf(Encabezado("Longitud").Value = Nothing, 0, Encabezado("Longitud").Value))
 
                     Paso = 20.68
                     SQL = ""
@@ -2146,8 +2146,8 @@ Partial Public Class Documento
             Dim sClave As String
             Dim sParametros As String
 
-            sUsuario = Attr.Item("Usuario").Value
-            sPassword = Attr.Item("Password").Value
+            sUsuario = Attr("Usuario").Value
+            sPassword = Attr("Password").Value
 
             If oDocumento("Catalogo") Is Nothing Then
                 Return Respuesta("EL NODO <Documento><Catalogo></Catalogo></Documento> ES OBLIGATORIO EN LA SOLICITUD", eTipoMensaje.tError, nError)

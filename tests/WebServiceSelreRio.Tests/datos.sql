@@ -1,0 +1,38 @@
+USE Seguridad
+INSERT INTO Empresas (Clave, Descripcion) VALUES ('01', 'INGENIERIA')
+INSERT INTO Operadores (Operador, Nombre, Clave, Perfil) VALUES ('WEB', 'SERVICIO WEB', '.0;ghfu`', '')
+INSERT INTO Variables (Variable, Valor) VALUES ('GEN_DATABASE_APP_WEBSERVICE', 'INGENIERIA')
+INSERT INTO Variables (Variable, Valor) VALUES ('CRM_INCLUIR_RETRASADAS', '0')
+GO
+USE INGENIERIA
+INSERT INTO Sucursal VALUES ('01', 'MATRIZ')
+INSERT INTO Sucursal VALUES ('02', 'NORTE')
+INSERT INTO Almacen VALUES ('01', '01', 'GENERAL MATRIZ')
+INSERT INTO Almacen VALUES ('02', '01', 'GENERAL NORTE')
+INSERT INTO Moneda VALUES ('MXN', 1)
+INSERT INTO Producto (Pr_Cve_Producto, Pr_Descripcion, Pr_Precio_1, Pr_Precio_2, Pr_Moneda, Es_Cve_Estado) VALUES ('P001', 'TORNILLO HEXAGONAL', 10, 9, 'MXN', 'AC')
+INSERT INTO Producto (Pr_Cve_Producto, Pr_Descripcion, Pr_Precio_1, Pr_Precio_2, Pr_Moneda, Es_Cve_Estado) VALUES ('P002', 'TALADRO CON SERIE', 1500, 1400, 'MXN', 'AC')
+INSERT INTO Producto (Pr_Cve_Producto, Pr_Descripcion, Pr_Precio_1, Pr_Precio_2, Pr_Moneda, Es_Cve_Estado) VALUES ('HAB', 'NOCHE DE HOTEL', 1000, 200, 'MXN', 'AC')
+INSERT INTO Existencia (Sc_Cve_Sucursal, Al_Cve_Almacen, Pr_Cve_Producto, Ex_Cantidad_Control_1) VALUES ('01', '01', 'P001', 100)
+INSERT INTO Existencia (Sc_Cve_Sucursal, Al_Cve_Almacen, Pr_Cve_Producto, Ex_Cantidad_Control_1) VALUES ('01', '01', 'P002', 2)
+INSERT INTO Producto_Serie VALUES ('P002', 'S-1', '01', '01', 'AC')
+INSERT INTO Producto_Serie VALUES ('P002', 'S-2', '01', '01', 'AC')
+INSERT INTO Cliente (Cl_Cve_Cliente, Cl_Descripcion, Es_Cve_Estado) VALUES ('C001', 'CLIENTE UNO', 'AC')
+INSERT INTO Factura_Serie VALUES ('A', '03', 1, 'AC')
+INSERT INTO Vendedor VALUES ('V01', 'B#0ghfu`', 'WEB')
+INSERT INTO Tipo_Evento VALUES ('E1', 'LLAMADA')
+INSERT INTO Oportunidad VALUES ('OP1', 'VENTA DE TORNILLOS', 'C001', 'V01', 0)
+INSERT INTO Area_Habitacion VALUES ('A1', 'TORRE', 'AC')
+INSERT INTO Grupo_Habitacion VALUES ('G1', 'ESTANDAR', 'AC')
+INSERT INTO Tipo_Habitacion VALUES ('T1', 'DOBLE', 2, 4, 'HAB', 'AC')
+INSERT INTO Habitacion VALUES ('H101', 'HABITACION 101', 'T1', 'A1', 'G1', 'AC')
+INSERT INTO Habitacion VALUES ('H102', 'HABITACION 102', 'T1', 'A1', 'G1', 'AC')
+INSERT INTO Descripcion_Ampliada VALUES ('TIPO_HABITACION', 'T1', '0001', 'DOS CAMAS')
+INSERT INTO Monedero VALUES ('M001', 'C001', 'AC')
+INSERT INTO Monedero VALUES ('M002', NULL, 'AC')
+INSERT INTO Pedido (Pd_Folio, Pd_Tabla, Pd_Documento, Cl_Cve_Cliente, Pd_Total, Es_Cve_Estado) VALUES ('900', 'TIENDA', 'T-1', 'C001', 0, 'AC')
+INSERT INTO Call_Center_Pedido (Pd_Folio, Pd_Tabla, Pd_Documento, Sc_Cve_Sucursal, Cl_Cve_Cliente, Pd_Total, Es_Cve_Estado) VALUES ('800', 'APP', 'A-1', '01', 'C001', 0, 'AC')
+INSERT INTO Call_Center_Pedido (Pd_Folio, Pd_Tabla, Pd_Documento, Sc_Cve_Sucursal, Cl_Cve_Cliente, Pd_Total, Es_Cve_Estado) VALUES ('801', 'APP', 'A-2', '01', 'C001', 0, 'AC')
+-- Datos de prueba de WebServiceSelreRio: base de seguridad y la empresa INGENIERIA (la que usa GetImpresoras y
+-- la que da GEN_DATABASE_APP_WEBSERVICE). Contraseñas: operador WEB Web.2024, vendedor V01 Crm.2024.
+GO
