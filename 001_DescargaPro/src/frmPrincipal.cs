@@ -168,6 +168,8 @@ namespace DescargaPro
             catch (Exception Ex)
             {
                 Global.sError = Ex.Message;
+                // La descarga fallida no deja el archivo vacio o incompleto para procesarse
+                if (File.Exists(Global.CARPETA_DESCARGA + "\\" + NombreArchivo)) { File.Delete(Global.CARPETA_DESCARGA + "\\" + NombreArchivo); }
                 Procesando = false;
             }
         }
@@ -728,6 +730,7 @@ namespace DescargaPro
                     // Linea
                     if (lineas[i].Replace("\r", "").Trim() != "")
                     {
+                        lineas[i] = lineas[i].Replace("\r", "");
                         // Si la linea termina con el separador
                         if (lineas[i].Substring(lineas[i].Length - 1) == "|")
                         {
@@ -839,11 +842,11 @@ namespace DescargaPro
 
         private void frmPrincipal_Shown(object sender, EventArgs e)
         {
-            ActiveForm.Text = "DescargaPRO (" + Global.CON_SERVER + ")";
+            this.Text = "DescargaPRO (" + Global.CON_SERVER + ")";
             if (PrimeraVez)
             {
-                IniciaProcesos();
                 PrimeraVez = false;
+                IniciaProcesos();
             }
         }
 
