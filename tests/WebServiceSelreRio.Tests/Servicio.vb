@@ -1,81 +1,25 @@
 ' Entorno de las pruebas de WebServiceSelreRio: carga en el SQL stand-in (SQLSTUB_PUERTO, sa / Prueba.2024) el esquema
 ' del ERP (stubs/ERP/seguridad.sql, empresa.sql y selrerio.sql) y los datos de datos.sql, y llama al servicio ya
 ' arrancado (SELRERIO_URL) como los otros sistemas: POST de campos de formulario a /Documento.asmx/Metodo.
-Imports System.IO
 Imports System.Net
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class Servicio
 
-    Public Shared ReadOnly Servidor As String = "127.0.0.1," & Environment.GetEnvironmentVariable("SQLSTUB_PUERTO")
     Private Shared ReadOnly Url As String = Environment.GetEnvironmentVariable("SELRERIO_URL")
     Public Const Empresa As String = "INGENIERIA"
 
     Public Sub New()
-        Dim Erp As String = AppDomain.CurrentDomain.BaseDirectory
-        While Not Directory.Exists(Path.Combine(Erp, "stubs", "ERP"))
-            Erp = Path.GetDirectoryName(Erp.TrimEnd("/"c))
-        End While
-        Erp = Path.Combine(Erp, "stubs", "ERP")
-
-        Using cn As SqlConnection = Abrir("master")
-            For Each b In {"Seguridad", Empresa}
-                If Consultar(cn, "SELECT name FROM sys.databases WHERE name = '" & b & "'").Count = 0 Then
-                    Ejecutar(cn, "CREATE DATABASE [" & b & "]")
-                End If
-                Ejecutar(cn, "USE [" & b & "]")
-                For Each t In Consultar(cn, "SELECT name FROM sys.objects WHERE type = 'U'")
-                    Ejecutar(cn, "DROP TABLE [" & t(0).ToString & "]")
-                Next
-                If b = "Seguridad" Then
-                    Lotes(cn, Path.Combine(Erp, "seguridad.sql"))
-                Else
-                    Lotes(cn, Path.Combine(Erp, "empresa.sql"))
-                    Lotes(cn, Path.Combine(Erp, "selrerio.sql"))
-                End If
-            Next
-            Lotes(cn, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "datos.sql"))
-            'EL SEGUIMIENTO DEL CRM ES DE HOY
-            Ejecutar(cn, "INSERT INTO Seguimiento_CRM VALUES ('OPORTUNIDAD', 'OP1', 'E1', 'LLAMAR AL CLIENTE', '" & Format(Today, "yyyy-MM-dd") & "', 'AC')")
-        End Using
+        Recargar(New Dictionary(Of String, String()) From {
+            {"Seguridad", {"seguridad.sql"}}, {Empresa, {"empresa.sql", "selrerio.sql"}}})
+        'EL SEGUIMIENTO DEL CRM ES DE HOY
+        Ejecutar(Empresa, "INSERT INTO Seguimiento_CRM VALUES ('OPORTUNIDAD', 'OP1', 'E1', 'LLAMAR AL CLIENTE', '" & Format(Today, "yyyy-MM-dd") & "', 'AC')")
     End Sub
-
-    Private Shared Sub Lotes(cn As SqlConnection, Archivo As String)
-        For Each Lote In Text.RegularExpressions.Regex.Split(File.ReadAllText(Archivo), "^GO\s*$", Text.RegularExpressions.RegexOptions.Multiline)
-            If Lote.Trim <> "" Then Ejecutar(cn, Lote)
-        Next
-    End Sub
-
-    Private Shared Function Abrir(Base As String) As SqlConnection
-        Dim cn As New SqlConnection("Server=" & Servidor & ";User ID=sa;Password=Prueba.2024;Pooling=false;Initial Catalog=" & Base)
-        cn.Open()
-        Return cn
-    End Function
-
-    Private Shared Sub Ejecutar(cn As SqlConnection, Sql As String)
-        Using cmd As New SqlCommand(Sql, cn)
-            cmd.ExecuteNonQuery()
-        End Using
-    End Sub
-
-    Private Shared Function Consultar(cn As SqlConnection, Sql As String) As List(Of Object())
-        Dim Filas As New List(Of Object())
-        Using cmd As New SqlCommand(Sql, cn), rd As SqlDataReader = cmd.ExecuteReader()
-            While rd.Read()
-                Dim f(rd.FieldCount - 1) As Object
-                rd.GetValues(f)
-                Filas.Add(f)
-            End While
-        End Using
-        Return Filas
-    End Function
 
     ''' <summary>Filas de una consulta en la base de la empresa.</summary>
     Public Shared Function Consultar(Sql As String) As List(Of Object())
-        Using cn As SqlConnection = Abrir(Empresa)
-            Return Consultar(cn, Sql)
-        End Using
+        Return BaseDeDatos.Consultar(Empresa, Sql)
     End Function
 
     ''' <summary>Primer valor de una consulta en la base de la empresa, como texto ("" si no hay filas).</summary>
