@@ -24,6 +24,8 @@ namespace DescargaPro
         public frmPrincipal()
         {
             InitializeComponent();
+            // Mono no agrega el NotifyIcon al contenedor que recibe: sin esto no se desecha con la forma
+            components.Add(niBandeja);
         }
 
         //Metodo para obtener el peso del archivo

@@ -87,6 +87,8 @@ namespace DescargaPro.Tests
         public void Terminar(Process p, int Segundos = 240)
         {
             Assert(p.WaitForExit(Segundos * 1000), "DescargaPro no termino en " + Segundos + " s. Bitacora:\n" + Log() + "\nSalida:\n" + Salida);
+            p.WaitForExit();
+            Assert(p.ExitCode == 0, "DescargaPro salio con el codigo " + p.ExitCode + ". Salida:\n" + Salida);
         }
 
         public void Correr() { Terminar(Iniciar()); }

@@ -243,7 +243,7 @@ namespace DescargaPro.Tests
                 try
                 {
                     Corrida.Esperar(() => Corrida.Xdo("search", "--name", "^panel$") != "", 30, "el area de notificacion");
-                    c.Iniciar();
+                    var p = c.Iniciar();
                     Corrida.Esperar(() => Directory.Exists(c.Descargas) && Directory.GetFiles(c.Descargas).Length > 0, 90, "la descarga");
                     Oculta();
 
@@ -255,6 +255,7 @@ namespace DescargaPro.Tests
 
                     Menu("46");
                     Corrida.Esperar(() => c.Log().Contains("PROCESOS FINALIZADOS"), 60, "el fin del proceso");
+                    c.Terminar(p, 60);
                 }
                 finally
                 {
