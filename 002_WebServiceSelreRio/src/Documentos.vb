@@ -149,6 +149,7 @@ Partial Public Class Documento
         Dim oEncabezado As XmlNode
         Dim oFactura As ventasPRO.Factura
         Dim oPedido As pedidosPRO.Pedido
+        Dim oComando As New ADODB.Command
         Dim rR As ADODB.Recordset
         Dim sPedido As String
         Dim sCliente As String
@@ -167,10 +168,12 @@ Partial Public Class Documento
             SQL = ""
             SQL = SQL & "SELECT TOP 1 Pd_Folio, Cl_Cve_Cliente FROM Pedido "
             SQL = SQL & "WHERE "
-            SQL = SQL & "   Pd_Tabla = '" & SqlTexto(oEncabezado.Item("IdServicio").InnerText) & "' AND "
-            SQL = SQL & "   Pd_Documento = '" & SqlTexto(oEncabezado.Item("Folio").InnerText) & "' AND "
+            SQL = SQL & "   Pd_Tabla = ? AND "
+            SQL = SQL & "   Pd_Documento = ? AND "
             SQL = SQL & "   Es_Cve_Estado = 'AC' "
-            rR = oVariables.Conexion.Execute(SQL)
+            oComando.ActiveConnection = oVariables.Conexion
+            oComando.CommandText = SQL
+            rR = oComando.Execute(, New Object() {oEncabezado.Item("IdServicio").InnerText, oEncabezado.Item("Folio").InnerText})
             If rR.EOF Then
                 oVariables.Conexion.RollbackTrans()
                 nError = 621
@@ -197,8 +200,8 @@ Partial Public Class Documento
             End If
 
             'LAS LINEAS DE LA FACTURA SON LAS DEL PEDIDO
-            SQL = "SELECT Pr_Cve_Producto, Pdd_Cantidad, Pdd_Precio FROM Pedido_Detalle WHERE Pd_Folio = '" & SqlTexto(sPedido) & "' "
-            rR = oVariables.Conexion.Execute(SQL)
+            oComando.CommandText = "SELECT Pr_Cve_Producto, Pdd_Cantidad, Pdd_Precio FROM Pedido_Detalle WHERE Pd_Folio = ? "
+            rR = oComando.Execute(, New Object() {sPedido})
             While Not rR.EOF
                 If Not oFactura.Agregar_Detalle(sFolio, rR.Fields.Item("Pr_Cve_Producto").Value.ToString, CDbl(rR.Fields.Item("Pdd_Cantidad").Value), CDbl(rR.Fields.Item("Pdd_Precio").Value)) Then
                     oVariables.Conexion.RollbackTrans()
@@ -242,6 +245,7 @@ Partial Public Class Documento
 
         Dim oEncabezado As XmlNode
         Dim oCatalogo As CatalogosPro.Catalogos
+        Dim oComando As New ADODB.Command
         Dim rR As ADODB.Recordset
         Dim xExiste As Boolean
 
@@ -250,8 +254,9 @@ Partial Public Class Documento
             oVariables.Conexion.BeginTrans()
             oEncabezado = oDocumento.SelectSingleNode("Encabezado")
 
-            SQL = "SELECT Cl_Cve_Cliente FROM Cliente WHERE Cl_Cve_Cliente = '" & SqlTexto(oEncabezado.Item("Cliente").InnerText) & "' "
-            rR = oVariables.Conexion.Execute(SQL)
+            oComando.ActiveConnection = oVariables.Conexion
+            oComando.CommandText = "SELECT Cl_Cve_Cliente FROM Cliente WHERE Cl_Cve_Cliente = ? "
+            rR = oComando.Execute(, New Object() {oEncabezado.Item("Cliente").InnerText})
             xExiste = Not rR.EOF
             rR.Close()
 

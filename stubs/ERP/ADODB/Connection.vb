@@ -1,5 +1,6 @@
 ' Stand-in del componente ADODB (ActiveX Data Objects) que usan los componentes del ERP y los servicios web.
 ' Sólo los miembros que llama el código: Open, State, Execute, BeginTrans, CommitTrans, RollbackTrans y Close.
+' Command (Command.vb) ejecuta en ella SQL con marcas ? y sus valores como parámetros.
 ' Trabaja sobre System.Data.SqlClient; Open recibe una cadena de conexión de SqlClient.
 Public Class Connection
 

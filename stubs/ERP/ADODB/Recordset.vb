@@ -8,10 +8,15 @@ Public Class Recordset
     Private Const Cerrado As String = "No se permite la operación si el objeto está cerrado."
 
     Public Sub Open(Source As String, ActiveConnection As Connection, Optional CursorType As CursorTypeEnum = CursorTypeEnum.adOpenStatic, Optional LockType As LockTypeEnum = LockTypeEnum.adLockReadOnly)
+        Abrir(ActiveConnection.Comando(Source))
+    End Sub
+
+    ''' <summary>Lee las filas del primer conjunto de resultados del comando (Open y Command.Execute).</summary>
+    Friend Sub Abrir(Comando As SqlCommand)
         _Fields = Nothing
         _Filas = Nothing
         _Posicion = 0
-        Using cmd As SqlCommand = ActiveConnection.Comando(Source), rd As SqlDataReader = cmd.ExecuteReader()
+        Using cmd As SqlCommand = Comando, rd As SqlDataReader = cmd.ExecuteReader()
             If rd.FieldCount = 0 Then Return
             Dim Nombres As New List(Of String)
             For i As Integer = 0 To rd.FieldCount - 1
