@@ -1,4 +1,4 @@
-' Pruebas por HTTP de los otros métodos del servicio: monederos, consecutivos, seguimientos del CRM (GET),
+' Pruebas por HTTP de los otros métodos del servicio: monederos, consecutivos, seguimientos del CRM,
 ' impresoras y formatos.
 Imports System.Drawing.Printing
 
@@ -63,7 +63,7 @@ Public Class PruebasServicios
 
     <Fact>
     Public Sub DatosCrm_da_los_seguimientos_de_hoy_del_vendedor()
-        Dim Crm = Function(Password As String) Servicio.LlamarGet("DatosCrm", "DOCUMENTO=" & Uri.EscapeDataString("<Documento Usuario='V01' Password='" & Password & "' Tipo='GET'/>"))
+        Dim Crm = Function(Password As String) Servicio.Llamar("DatosCrm", "DOCUMENTO", "<Documento Usuario='V01' Password='" & Password & "' Tipo='GET'/>")
         Dim r = Crm("Crm.2024")
         PruebasDocumentos.Aceptado(r)
         Assert.Contains("Folio='OP1'", PruebasDocumentos.Mensaje(r))

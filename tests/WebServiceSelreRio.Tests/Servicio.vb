@@ -40,13 +40,6 @@ Public Class Servicio
         End Using
     End Function
 
-    ''' <summary>GET de un método con sus parámetros en la dirección.</summary>
-    Public Shared Function LlamarGet(Metodo As String, Consulta As String) As XmlDocument
-        Using wc As New WebClient
-            Return Leer(Text.Encoding.UTF8.GetString(wc.DownloadData(Url & "/Documento.asmx/" & Metodo & "?" & Consulta)))
-        End Using
-    End Function
-
     ''' <summary>El servicio contesta un &lt;string&gt; cuyo texto es el XML de la Respuesta.</summary>
     Private Shared Function Leer(Texto As String) As XmlDocument
         Dim Envoltura As New XmlDocument
