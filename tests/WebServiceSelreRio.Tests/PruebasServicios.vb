@@ -1,6 +1,5 @@
 ' Pruebas por HTTP de los otros métodos del servicio: monederos, consecutivos, seguimientos del CRM,
 ' impresoras y formatos.
-Imports System.Drawing.Printing
 
 Public Class PruebasServicios
     Implements IClassFixture(Of Servicio)
@@ -76,11 +75,8 @@ Public Class PruebasServicios
         Using wc As New Net.WebClient
             Dim Envoltura As New XmlDocument
             Envoltura.LoadXml(Text.Encoding.UTF8.GetString(wc.UploadValues(Environment.GetEnvironmentVariable("SELRERIO_URL") & "/Documento.asmx/GetImpresoras", New Specialized.NameValueCollection)))
-            Dim Esperado As String = ""
-            If PrinterSettings.InstalledPrinters.Count > 0 Then
-                Esperado = "<Printers Count = '" & PrinterSettings.InstalledPrinters.Count & "'>" & String.Concat(PrinterSettings.InstalledPrinters.Cast(Of String).Select(Function(p) "<Print>" & p & "</Print>")) & "</Printers>"
-            End If
-            Assert.Equal(Esperado, Envoltura.DocumentElement.InnerText)
+            'LA IMPRESORA VIRTUAL DE CUPS QUE CREA tests/run.sh
+            Assert.Contains("<Print>Virtual</Print>", Envoltura.DocumentElement.InnerText)
         End Using
         Servicio.Llamar("RecibeDocumento", "DOCUMENTO", Servicio.Documento("FACTURA", "<Encabezado><Serie>A</Serie><Cliente>C001</Cliente></Encabezado><Detalle><Linea><Producto>P001</Producto><Cantidad>1</Cantidad><Precio>10</Precio></Linea></Detalle>"))
         Dim r = Servicio.Llamar("ImprimirFormato", "Usuario", "WEB", "Password", "Web.2024", "Empresa", Servicio.Empresa, "Formato", "FACTURA", "Parametros", "A000000001", "Impresora", "Virtual", "Laser", "SI")
