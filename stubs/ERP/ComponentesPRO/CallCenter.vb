@@ -24,19 +24,9 @@ Namespace callcenterPedidoPro
         End Function
 
         Public Function Agregar_Detalle(Folio As String, Producto As String, Cantidad As Double, Precio As Double) As Boolean
-            Try
-                If Not Existe("Producto", "Pr_Cve_Producto", Producto) Then
-                    [Error] = "EL PRODUCTO: " & Producto & ", NO EXISTE"
-                    Return False
-                End If
-                Ejecutar("INSERT INTO Call_Center_Pedido_Detalle (Pd_Folio, Pr_Cve_Producto, Pdd_Cantidad, Pdd_Precio, Pdd_Importe, Es_Cve_Estado) VALUES (@p0, @p1, @p2, @p3, @p4, 'AC')",
-                         Folio, Producto, Cantidad, Precio, Cantidad * Precio)
-                Ejecutar("UPDATE Call_Center_Pedido SET Pd_Total = Pd_Total + @p0 WHERE Pd_Folio = @p1", Cantidad * Precio, Folio)
-                Return True
-            Catch ex As Exception
-                [Error] = ex.Message
-                Return False
-            End Try
+            [Error] = Agregar_Linea("INSERT INTO Call_Center_Pedido_Detalle (Pd_Folio, Pr_Cve_Producto, Pdd_Cantidad, Pdd_Precio, Pdd_Importe, Es_Cve_Estado) VALUES (@p0, @p1, @p2, @p3, @p4, 'AC')",
+                                    "UPDATE Call_Center_Pedido SET Pd_Total = Pd_Total + @p0 WHERE Pd_Folio = @p1", Folio, Producto, Cantidad, Precio)
+            Return [Error] = ""
         End Function
 
         Public Function Cancelar_Pedido(Folio As String, Sucursal As String, FormaPago As String) As Boolean
@@ -51,9 +41,8 @@ Namespace callcenterPedidoPro
         End Function
 
         Public Function Cancelar_Pedido_Comanda(Folio As String, Sucursal As String, FormaPago As String) As Boolean
+            If Not Cancelar_Pedido(Folio, Sucursal, FormaPago) Then Return False
             Try
-                If Not Activo(Folio) Then Return False
-                Ejecutar("UPDATE Call_Center_Pedido_Detalle SET Es_Cve_Estado = 'CA' WHERE Pd_Folio = @p0", Folio)
                 Ejecutar("UPDATE Call_Center_Pedido_Folio_Sucursal SET Pds_Folio_Comanda = '' WHERE Pd_Folio = @p0", Folio)
                 Return True
             Catch ex As Exception

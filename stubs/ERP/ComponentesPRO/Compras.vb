@@ -18,19 +18,9 @@ Namespace comprasPRO
         End Function
 
         Public Function Agregar_Detalle(Folio As String, Producto As String, Cantidad As Double, Costo As Double) As Boolean
-            Try
-                If Not Existe("Producto", "Pr_Cve_Producto", Producto) Then
-                    [Error] = "EL PRODUCTO: " & Producto & ", NO EXISTE"
-                    Return False
-                End If
-                Ejecutar("INSERT INTO Orden_Compra_Detalle (Oc_Folio, Pr_Cve_Producto, Od_Cantidad, Od_Costo, Od_Importe) VALUES (@p0, @p1, @p2, @p3, @p4)",
-                         Folio, Producto, Cantidad, Costo, Cantidad * Costo)
-                Ejecutar("UPDATE Orden_Compra SET Oc_Total = Oc_Total + @p0 WHERE Oc_Folio = @p1", Cantidad * Costo, Folio)
-                Return True
-            Catch ex As Exception
-                [Error] = ex.Message
-                Return False
-            End Try
+            [Error] = Agregar_Linea("INSERT INTO Orden_Compra_Detalle (Oc_Folio, Pr_Cve_Producto, Od_Cantidad, Od_Costo, Od_Importe) VALUES (@p0, @p1, @p2, @p3, @p4)",
+                                    "UPDATE Orden_Compra SET Oc_Total = Oc_Total + @p0 WHERE Oc_Folio = @p1", Folio, Producto, Cantidad, Costo)
+            Return [Error] = ""
         End Function
 
     End Class

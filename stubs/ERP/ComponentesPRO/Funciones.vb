@@ -87,6 +87,19 @@ Friend Module Comun
         Return variablesPRO.Variables.Actual.OperadorActual
     End Function
 
+    ''' <summary>Línea de detalle de un documento: el producto debe existir; Insertar recibe folio, producto, cantidad,
+    ''' precio e importe (@p0 a @p4) y Totalizar suma el importe (@p0) al encabezado del folio (@p1). "" o el error.</summary>
+    Friend Function Agregar_Linea(Insertar As String, Totalizar As String, Folio As String, Producto As String, Cantidad As Double, Precio As Double) As String
+        Try
+            If Not Existe("Producto", "Pr_Cve_Producto", Producto) Then Return "EL PRODUCTO: " & Producto & ", NO EXISTE"
+            Ejecutar(Insertar, Folio, Producto, Cantidad, Precio, Cantidad * Precio)
+            Ejecutar(Totalizar, Cantidad * Precio, Folio)
+            Return ""
+        Catch ex As Exception
+            Return ex.Message
+        End Try
+    End Function
+
     ''' <summary>Suma la cantidad (negativa para sacar) a la existencia del producto en la sucursal y almacén.</summary>
     Friend Sub Existencia(Producto As String, Sucursal As String, Almacen As String, Cantidad As Double)
         If Leer("SELECT NULL FROM Existencia WHERE Pr_Cve_Producto = @p0 AND Sc_Cve_Sucursal = @p1 AND Al_Cve_Almacen = @p2", Producto, Sucursal, Almacen) Is Nothing Then

@@ -23,19 +23,9 @@ Namespace pedidosPRO
         End Function
 
         Public Function Agregar_Detalle(Folio As String, Producto As String, Cantidad As Double, Precio As Double) As Boolean
-            Try
-                If Not Existe("Producto", "Pr_Cve_Producto", Producto) Then
-                    [Error] = "EL PRODUCTO: " & Producto & ", NO EXISTE"
-                    Return False
-                End If
-                Ejecutar("INSERT INTO Pedido_Detalle (Pd_Folio, Pr_Cve_Producto, Pdd_Cantidad, Pdd_Precio, Pdd_Importe) VALUES (@p0, @p1, @p2, @p3, @p4)",
-                         Folio, Producto, Cantidad, Precio, Cantidad * Precio)
-                Ejecutar("UPDATE Pedido SET Pd_Total = Pd_Total + @p0 WHERE Pd_Folio = @p1", Cantidad * Precio, Folio)
-                Return True
-            Catch ex As Exception
-                [Error] = ex.Message
-                Return False
-            End Try
+            [Error] = Agregar_Linea("INSERT INTO Pedido_Detalle (Pd_Folio, Pr_Cve_Producto, Pdd_Cantidad, Pdd_Precio, Pdd_Importe) VALUES (@p0, @p1, @p2, @p3, @p4)",
+                                    "UPDATE Pedido SET Pd_Total = Pd_Total + @p0 WHERE Pd_Folio = @p1", Folio, Producto, Cantidad, Precio)
+            Return [Error] = ""
         End Function
 
         Public Function Cerrar_Pedido(Folio As String) As Boolean

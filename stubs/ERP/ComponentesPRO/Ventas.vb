@@ -23,19 +23,9 @@ Namespace ventasPRO
         End Function
 
         Public Function Agregar_Detalle(Folio As String, Producto As String, Cantidad As Double, Precio As Double) As Boolean
-            Try
-                If Not Existe("Producto", "Pr_Cve_Producto", Producto) Then
-                    [Error] = "EL PRODUCTO: " & Producto & ", NO EXISTE"
-                    Return False
-                End If
-                Ejecutar("INSERT INTO Factura_Detalle (Fc_Folio, Pr_Cve_Producto, Fd_Cantidad, Fd_Precio, Fd_Importe) VALUES (@p0, @p1, @p2, @p3, @p4)",
-                         Folio, Producto, Cantidad, Precio, Cantidad * Precio)
-                Ejecutar("UPDATE Factura_Encabezado SET Fc_Total = Fc_Total + @p0 WHERE Fc_Folio = @p1", Cantidad * Precio, Folio)
-                Return True
-            Catch ex As Exception
-                [Error] = ex.Message
-                Return False
-            End Try
+            [Error] = Agregar_Linea("INSERT INTO Factura_Detalle (Fc_Folio, Pr_Cve_Producto, Fd_Cantidad, Fd_Precio, Fd_Importe) VALUES (@p0, @p1, @p2, @p3, @p4)",
+                                    "UPDATE Factura_Encabezado SET Fc_Total = Fc_Total + @p0 WHERE Fc_Folio = @p1", Folio, Producto, Cantidad, Precio)
+            Return [Error] = ""
         End Function
 
         ''' <summary>Comprobante de la factura (lo guarda en Fc_Comprobante); "" con Error si no se pudo.</summary>
@@ -84,19 +74,9 @@ Namespace ventasPRO
         End Function
 
         Public Function Agregar_Detalle(Folio As String, Producto As String, Cantidad As Double, Precio As Double) As Boolean
-            Try
-                If Not Existe("Producto", "Pr_Cve_Producto", Producto) Then
-                    [Error] = "EL PRODUCTO: " & Producto & ", NO EXISTE"
-                    Return False
-                End If
-                Ejecutar("INSERT INTO Venta_Detalle (Vt_Folio, Pr_Cve_Producto, Vd_Cantidad, Vd_Precio, Vd_Importe) VALUES (@p0, @p1, @p2, @p3, @p4)",
-                         Folio, Producto, Cantidad, Precio, Cantidad * Precio)
-                Ejecutar("UPDATE Venta SET Vt_Total = Vt_Total + @p0 WHERE Vt_Folio = @p1", Cantidad * Precio, Folio)
-                Return True
-            Catch ex As Exception
-                [Error] = ex.Message
-                Return False
-            End Try
+            [Error] = Agregar_Linea("INSERT INTO Venta_Detalle (Vt_Folio, Pr_Cve_Producto, Vd_Cantidad, Vd_Precio, Vd_Importe) VALUES (@p0, @p1, @p2, @p3, @p4)",
+                                    "UPDATE Venta SET Vt_Total = Vt_Total + @p0 WHERE Vt_Folio = @p1", Folio, Producto, Cantidad, Precio)
+            Return [Error] = ""
         End Function
 
     End Class
