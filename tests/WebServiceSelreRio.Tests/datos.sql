@@ -1,5 +1,5 @@
 USE Seguridad
-INSERT INTO Empresas (Clave, Descripcion) VALUES ('01', 'INGENIERIA')
+INSERT INTO Empresas (Clave, Descripcion) VALUES ('04', 'INGENIERIA')
 INSERT INTO Operadores (Operador, Nombre, Clave, Perfil) VALUES ('WEB', 'SERVICIO WEB', '.0;ghfu`', '')
 INSERT INTO Variables (Variable, Valor) VALUES ('GEN_DATABASE_APP_WEBSERVICE', 'INGENIERIA')
 INSERT INTO Variables (Variable, Valor) VALUES ('CRM_INCLUIR_RETRASADAS', '0')
