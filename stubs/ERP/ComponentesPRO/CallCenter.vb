@@ -9,18 +9,10 @@ Namespace callcenterPedidoPro
         Public Property [Error] As String = ""
 
         Public Function Agregar_Encabezado(Folio As String, Tabla As String, Documento As String, Sucursal As String, Cliente As String, FormaPago As String, Fecha As String) As Boolean
-            Try
-                If Not Existe("Cliente", "Cl_Cve_Cliente", Cliente) Then
-                    [Error] = "EL CLIENTE: " & Cliente & ", NO EXISTE"
-                    Return False
-                End If
-                Ejecutar("INSERT INTO Call_Center_Pedido (Pd_Folio, Pd_Tabla, Pd_Documento, Sc_Cve_Sucursal, Cl_Cve_Cliente, Fp_Cve_Forma_Pago, Pd_Fecha, Pd_Total, Pd_Motivo_Cancelacion, Es_Cve_Estado, Oper_Alta, Fecha_Alta) " &
-                         "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, 0, '', 'AC', @p7, GETDATE())", Folio, Tabla, Documento, Sucursal, Cliente, FormaPago, Fecha, Operador())
-                Return True
-            Catch ex As Exception
-                [Error] = ex.Message
-                Return False
-            End Try
+            [Error] = Insertar_Encabezado(Cliente, "INSERT INTO Call_Center_Pedido (Pd_Folio, Pd_Tabla, Pd_Documento, Sc_Cve_Sucursal, Cl_Cve_Cliente, Fp_Cve_Forma_Pago, Pd_Fecha, Pd_Total, Pd_Motivo_Cancelacion, Es_Cve_Estado, Oper_Alta, Fecha_Alta) " &
+                                                   "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, 0, '', 'AC', @p7, GETDATE())",
+                                                   Folio, Tabla, Documento, Sucursal, Cliente, FormaPago, Fecha, Operador())
+            Return [Error] = ""
         End Function
 
         Public Function Agregar_Detalle(Folio As String, Producto As String, Cantidad As Double, Precio As Double) As Boolean

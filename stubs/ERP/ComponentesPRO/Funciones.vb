@@ -87,6 +87,17 @@ Friend Module Comun
         Return variablesPRO.Variables.Actual.OperadorActual
     End Function
 
+    ''' <summary>Encabezado de un documento: el cliente debe existir; Insertar recibe los Valores (@p0, @p1, ...). "" o el error.</summary>
+    Friend Function Insertar_Encabezado(Cliente As String, Insertar As String, ParamArray Valores() As Object) As String
+        Try
+            If Not Existe("Cliente", "Cl_Cve_Cliente", Cliente) Then Return "EL CLIENTE: " & Cliente & ", NO EXISTE"
+            Ejecutar(Insertar, Valores)
+            Return ""
+        Catch ex As Exception
+            Return ex.Message
+        End Try
+    End Function
+
     ''' <summary>Línea de detalle de un documento: el producto debe existir; Insertar recibe folio, producto, cantidad,
     ''' precio e importe (@p0 a @p4) y Totalizar suma el importe (@p0) al encabezado del folio (@p1). "" o el error.</summary>
     Friend Function Agregar_Linea(Insertar As String, Totalizar As String, Folio As String, Producto As String, Cantidad As Double, Precio As Double) As String

@@ -8,18 +8,10 @@ Namespace pedidosPRO
         Public Property [Error] As String = ""
 
         Public Function Agregar_Encabezado(Folio As String, Tabla As String, Documento As String, Cliente As String, Fecha As String) As Boolean
-            Try
-                If Not Existe("Cliente", "Cl_Cve_Cliente", Cliente) Then
-                    [Error] = "EL CLIENTE: " & Cliente & ", NO EXISTE"
-                    Return False
-                End If
-                Ejecutar("INSERT INTO Pedido (Pd_Folio, Pd_Tabla, Pd_Documento, Cl_Cve_Cliente, Pd_Fecha, Pd_Total, Es_Cve_Estado, Oper_Alta, Fecha_Alta) " &
-                         "VALUES (@p0, @p1, @p2, @p3, @p4, 0, 'AC', @p5, GETDATE())", Folio, Tabla, Documento, Cliente, Fecha, Operador())
-                Return True
-            Catch ex As Exception
-                [Error] = ex.Message
-                Return False
-            End Try
+            [Error] = Insertar_Encabezado(Cliente, "INSERT INTO Pedido (Pd_Folio, Pd_Tabla, Pd_Documento, Cl_Cve_Cliente, Pd_Fecha, Pd_Total, Es_Cve_Estado, Oper_Alta, Fecha_Alta) " &
+                                                   "VALUES (@p0, @p1, @p2, @p3, @p4, 0, 'AC', @p5, GETDATE())",
+                                                   Folio, Tabla, Documento, Cliente, Fecha, Operador())
+            Return [Error] = ""
         End Function
 
         Public Function Agregar_Detalle(Folio As String, Producto As String, Cantidad As Double, Precio As Double) As Boolean

@@ -8,18 +8,10 @@ Namespace ventasPRO
         Public Property [Error] As String = ""
 
         Public Function Agregar_Encabezado(Folio As String, Serie As String, Cliente As String, Fecha As String) As Boolean
-            Try
-                If Not Existe("Cliente", "Cl_Cve_Cliente", Cliente) Then
-                    [Error] = "EL CLIENTE: " & Cliente & ", NO EXISTE"
-                    Return False
-                End If
-                Ejecutar("INSERT INTO Factura_Encabezado (Fc_Folio, Fs_Cve_Factura_Serie, Cl_Cve_Cliente, Fc_Fecha, Fc_Total, Fc_Impreso, Fc_Impresora, Fc_Comprobante, Es_Cve_Estado, Oper_Alta, Fecha_Alta) " &
-                         "VALUES (@p0, @p1, @p2, @p3, 0, 'NO', '', '', 'AC', @p4, GETDATE())", Folio, Serie, Cliente, Fecha, Operador())
-                Return True
-            Catch ex As Exception
-                [Error] = ex.Message
-                Return False
-            End Try
+            [Error] = Insertar_Encabezado(Cliente, "INSERT INTO Factura_Encabezado (Fc_Folio, Fs_Cve_Factura_Serie, Cl_Cve_Cliente, Fc_Fecha, Fc_Total, Fc_Impreso, Fc_Impresora, Fc_Comprobante, Es_Cve_Estado, Oper_Alta, Fecha_Alta) " &
+                                                   "VALUES (@p0, @p1, @p2, @p3, 0, 'NO', '', '', 'AC', @p4, GETDATE())",
+                                                   Folio, Serie, Cliente, Fecha, Operador())
+            Return [Error] = ""
         End Function
 
         Public Function Agregar_Detalle(Folio As String, Producto As String, Cantidad As Double, Precio As Double) As Boolean
@@ -59,18 +51,10 @@ Namespace ventasPRO
         Public Property [Error] As String = ""
 
         Public Function Agregar_Encabezado(Folio As String, Sucursal As String, Cliente As String, Fecha As String) As Boolean
-            Try
-                If Not Existe("Cliente", "Cl_Cve_Cliente", Cliente) Then
-                    [Error] = "EL CLIENTE: " & Cliente & ", NO EXISTE"
-                    Return False
-                End If
-                Ejecutar("INSERT INTO Venta (Vt_Folio, Sc_Cve_Sucursal, Cl_Cve_Cliente, Vt_Fecha, Vt_Total, Es_Cve_Estado, Oper_Alta, Fecha_Alta) " &
-                         "VALUES (@p0, @p1, @p2, @p3, 0, 'AC', @p4, GETDATE())", Folio, Sucursal, Cliente, Fecha, Operador())
-                Return True
-            Catch ex As Exception
-                [Error] = ex.Message
-                Return False
-            End Try
+            [Error] = Insertar_Encabezado(Cliente, "INSERT INTO Venta (Vt_Folio, Sc_Cve_Sucursal, Cl_Cve_Cliente, Vt_Fecha, Vt_Total, Es_Cve_Estado, Oper_Alta, Fecha_Alta) " &
+                                                   "VALUES (@p0, @p1, @p2, @p3, 0, 'AC', @p4, GETDATE())",
+                                                   Folio, Sucursal, Cliente, Fecha, Operador())
+            Return [Error] = ""
         End Function
 
         Public Function Agregar_Detalle(Folio As String, Producto As String, Cantidad As Double, Precio As Double) As Boolean
