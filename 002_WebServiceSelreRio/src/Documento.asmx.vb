@@ -79,7 +79,7 @@ Partial Public Class Documento
             sLog = sLog & "Valida documento OK" & vbCrLf
             Paso = 1
             oXml = New XmlDocument
-            DOCUMENTO = Replace(DOCUMENTO, "&", "&amp;")
+            DOCUMENTO = RegularExpressions.Regex.Replace(DOCUMENTO, "&(?!(amp|lt|gt|quot|apos|#[0-9]+|#x[0-9a-fA-F]+);)", "&amp;")
             oXml.LoadXml(DOCUMENTO)
             sLog = sLog & "Carga el XML OK" & vbCrLf
             Paso = 2
@@ -145,6 +145,7 @@ Partial Public Class Documento
                     End If
 
                 Case "ORDEN-COMPRA"
+                    If Not LogIn(sUsuario, sPassword) Then Return Respuesta(sError, eTipoMensaje.tError)
                     Paso = 9
                     If Not OrdenCompra(oDocumento) Then
                         sError = Respuesta(sError, eTipoMensaje.tError)
@@ -155,6 +156,7 @@ Partial Public Class Documento
                     End If
 
                 Case "PEDIDO"
+                    If Not LogIn(sUsuario, sPassword) Then Return Respuesta(sError, eTipoMensaje.tError)
                     Paso = 10
                     If Not Pedido(oDocumento) Then
                         sError = Respuesta(sError, eTipoMensaje.tError)
@@ -165,6 +167,7 @@ Partial Public Class Documento
                     End If
 
                 Case "FACTURA-PEDIDO"
+                    If Not LogIn(sUsuario, sPassword) Then Return Respuesta(sError, eTipoMensaje.tError)
                     Paso = 11
                     If Not FacturarPedido(oDocumento) Then
                         sError = Respuesta(sError, eTipoMensaje.tError)
@@ -175,6 +178,7 @@ Partial Public Class Documento
                     End If
 
                 Case "CLIENTE"
+                    If Not LogIn(sUsuario, sPassword) Then Return Respuesta(sError, eTipoMensaje.tError)
                     Paso = 12
                     If Not Cliente(oDocumento) Then
                         sError = Respuesta(sError, eTipoMensaje.tError)
@@ -185,6 +189,7 @@ Partial Public Class Documento
                     End If
 
                 Case "PRODUCTO"
+                    If Not LogIn(sUsuario, sPassword) Then Return Respuesta(sError, eTipoMensaje.tError)
                     Paso = 13
                     If Not Producto(oDocumento) Then
                         sError = Respuesta(sError, eTipoMensaje.tError)
@@ -206,6 +211,7 @@ Partial Public Class Documento
                     End If
 
                 Case "TRASPASO"
+                    If Not LogIn(sUsuario, sPassword) Then Return Respuesta(sError, eTipoMensaje.tError)
                     Paso = 15
                     If Not Traspaso(oDocumento) Then
                         sError = Respuesta(sError, eTipoMensaje.tError)
@@ -216,6 +222,7 @@ Partial Public Class Documento
                     End If
 
                 Case "TRASPASO-SERIE"
+                    If Not LogIn(sUsuario, sPassword) Then Return Respuesta(sError, eTipoMensaje.tError)
                     Paso = 16
                     If Not Traspaso_Serie(oDocumento) Then
                         sError = Respuesta(sError, eTipoMensaje.tError)
@@ -226,6 +233,7 @@ Partial Public Class Documento
                     End If
 
                 Case "MOVIMIENTO-SERIE"
+                    If Not LogIn(sUsuario, sPassword) Then Return Respuesta(sError, eTipoMensaje.tError)
                     Paso = 17
                     If Not Movimiento_Serie(oDocumento) Then
                         sError = Respuesta(sError, eTipoMensaje.tError, nError)
@@ -241,6 +249,7 @@ Partial Public Class Documento
                     Return sError
 
                 Case "CALL_CENTER_PEDIDO"
+                    If Not LogIn(sUsuario, sPassword) Then Return Respuesta(sError, eTipoMensaje.tError)
                     Paso = 18
                     If Not Call_Center_Pedido(oDocumento) Then
                         sError = Respuesta(sError, eTipoMensaje.tError, nError)
@@ -251,6 +260,7 @@ Partial Public Class Documento
                     End If
 
                 Case "ACTUALIZA_ORIGEN_CALL_CENTER"
+                    If Not LogIn(sUsuario, sPassword) Then Return Respuesta(sError, eTipoMensaje.tError)
                     If Not Actualiza_Call_Center_Pedido_Origen(oDocumento) Then
                         sError = Respuesta(sError, eTipoMensaje.tError, nError)
                         Return sError
@@ -271,11 +281,14 @@ Partial Public Class Documento
 
                 Case "DISPONIBILIDAD-HABITACION"
                     If Not LogIn(sUsuario, sPassword) Then Return Respuesta(sError, eTipoMensaje.tError)
+                    sError = ""
                     Dim xRetorno As String = Get_Disponibilidad_Habitacion(oDocumento)
+                    If sError <> "" Then Return Respuesta(sError, eTipoMensaje.tError)
                     sError = Respuesta(xRetorno, eTipoMensaje.tInformacion)
                     Return sError
 
                 Case "FUEL-CONTROL"
+                    If Not LogIn(sUsuario, sPassword) Then Return Respuesta(sError, eTipoMensaje.tError)
                     Paso = 20
                     If Fuel_Control_Carga(oDocumento) Then
                         sError = Respuesta("OK", eTipoMensaje.tInformacion)
@@ -318,9 +331,13 @@ Partial Public Class Documento
             Dim Attr As XmlAttributeCollection
             Attr = oDocumento.Attributes
 
+            Dim sUsuario As String
+            Dim sPassword As String
             Dim sEmpresa As String
             Dim sTipo As String
 
+            sUsuario = Attr("Usuario").Value
+            sPassword = Attr("Password").Value
             sTipo = Attr("Tipo").Value
 
             sEmpresa = ""
@@ -331,6 +348,7 @@ Partial Public Class Documento
 
             'ABRIMOS UNA CONEXION
             If Not Conexion(sEmpresa) Then Return Respuesta(sError, eTipoMensaje.tError)
+            If Not LogIn(sUsuario, sPassword) Then Return Respuesta(sError, eTipoMensaje.tError)
 
             'PROCESAMOS EL DOCUMENTO
             Select Case sTipo.ToUpper
@@ -412,6 +430,7 @@ Partial Public Class Documento
 
             'ABRIMOS UNA CONEXION
             If Not Conexion() Then Return Respuesta(sError, eTipoMensaje.tError)
+            If Not LogIn(sUsuario, sPassword) Then Return Respuesta(sError, eTipoMensaje.tError)
 
             'SI EL DOCUMENTO TRAE EL USUARIO PLOMADO LO CAMBIAMOS
             If Trim(sUsuario) <> "" Then oVariables.OperadorActual = sUsuario
@@ -551,6 +570,7 @@ Partial Public Class Documento
 
             'ABRIMOS UNA CONEXION
             If Not Conexion() Then Return Respuesta(sError, eTipoMensaje.tError)
+            If Not LogIn(sUsuario, sPassword) Then Return Respuesta(sError, eTipoMensaje.tError)
 
             Dim xConsecutivo As String
             xConsecutivo = oFunciones.GetDBKey("", sCatalogo).ToString
@@ -606,6 +626,7 @@ Partial Public Class Documento
 
             'ABRIMOS UNA CONEXION
             If Not Conexion() Then Return Respuesta(sError, eTipoMensaje.tError)
+            If Not LogIn(sUsuario, sPassword) Then Return Respuesta(sError, eTipoMensaje.tError)
             sLog += "Conexion OK" & vbCrLf
 
             Dim xConsecutivo As String
@@ -667,6 +688,7 @@ Partial Public Class Documento
 
             'ABRIMOS UNA CONEXION
             If Not Conexion() Then Return Respuesta(sError, eTipoMensaje.tError)
+            If Not LogIn(sUsuario, sPassword) Then Return Respuesta(sError, eTipoMensaje.tError)
 
             Return sComprobante
 
@@ -1022,7 +1044,7 @@ Partial Public Class Documento
 
             Return True
         Catch ex As System.Exception
-            sError = "Conexion(" & CStr(Paso) & ");" & ex.Message & vbCrLf & "Empresa:" & Empresa & vbCrLf & "SessionID:" & Session.SessionID
+            sError = "Conexion(" & CStr(Paso) & ");" & ex.Message & vbCrLf & "Empresa:" & Empresa & vbCrLf & "SessionID:" & Session?.SessionID
             Return False
         End Try
 
@@ -1281,7 +1303,7 @@ Partial Public Class Documento
             SQL = SQL & "   Op_Folio, "
             SQL = SQL & "   ISNULL(Sg_Evento, '') AS CveEvento, "
             SQL = SQL & "   ISNULL(Sg_Comentario, '') AS SgComentario, "
-            SQL = SQL & "   ISNULL(Sg_Fecha, " & oFunciones.FormatF(oFunciones.GetDate) & ") AS Seguimiento, "
+            SQL = SQL & "   ISNULL(Sg_Fecha, '" & oFunciones.FormatF(oFunciones.GetDate) & "') AS Seguimiento, "
             SQL = SQL & "   ISNULL(Cl_Cve_Cliente, '') AS Cl_Cve_Cliente, "
             SQL = SQL & "   ISNULL(Cl_Descripcion, Op_Descripcion) AS Cliente, "
             SQL = SQL & "   ISNULL(Te_Cve_Tipo_Evento, '') AS Te_Cve_Tipo_Evento, "
@@ -1296,12 +1318,12 @@ Partial Public Class Documento
             SQL = SQL & "   Op_Vendedor = '" & SqlTexto(iVendedor) & "' AND "
             SQL = SQL & "   Op_Seguimiento NOT IN (1,2) AND "
             If bRetrasadas = True Then
-                SQL = SQL & "   ISNULL(Sg_Fecha, " & oFunciones.FormatF(oFunciones.GetDate) & ") <= '" & oFunciones.FormatF(oFunciones.GetDate) & "' "
+                SQL = SQL & "   ISNULL(Sg_Fecha, '" & oFunciones.FormatF(oFunciones.GetDate) & "') <= '" & oFunciones.FormatF(oFunciones.GetDate) & "' "
             Else
-                SQL = SQL & "   ISNULL(Sg_Fecha, " & oFunciones.FormatF(oFunciones.GetDate) & ") = '" & oFunciones.FormatF(oFunciones.GetDate) & "' "
+                SQL = SQL & "   ISNULL(Sg_Fecha, '" & oFunciones.FormatF(oFunciones.GetDate) & "') = '" & oFunciones.FormatF(oFunciones.GetDate) & "' "
             End If
             SQL = SQL & "ORDER BY "
-            SQL = SQL & "   ISNULL(Sg_Fecha, " & oFunciones.FormatF(oFunciones.GetDate) & ")"
+            SQL = SQL & "   ISNULL(Sg_Fecha, '" & oFunciones.FormatF(oFunciones.GetDate) & "')"
 
             rR.Open(SQL, oVariables.conexion, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockReadOnly)
 
@@ -1441,7 +1463,7 @@ Partial Public Class Documento
             Dim sDocumento As String
             Dim dFecha As Date
             Dim sReferencia As String
-            Dim nImporte As Single
+            Dim nImporte As Double
             Dim iTipo As formapagoPRO.eTipo
             Dim sComentario As String
 
@@ -1474,6 +1496,7 @@ Partial Public Class Documento
                     End If
 
                 Case Else
+                    oVariables.conexion.RollbackTrans()
                     sError = "Monedero_Movimiento();" & "EL NODO TIPO SOLO PUEDE CONTENER TIPO 0 o 1"
                     nError = 625
                     Return False
@@ -1519,6 +1542,7 @@ Partial Public Class Documento
     ByVal Formato As String, ByVal Parametros As String, ByVal Impresora As String, ByVal Laser As String) As String
 
         If Not Conexion(Empresa) Then Return Respuesta(sError, eTipoMensaje.tError)
+        If Not LogIn(Usuario, Password) Then Return Respuesta(sError, eTipoMensaje.tError)
 
         Try
 
@@ -1531,7 +1555,7 @@ Partial Public Class Documento
 
             Return Respuesta("EL DOCUMENTO " & Parametros & ", SE ENVIO CORRECTAMENTE", eTipoMensaje.tInformacion)
         Catch ex As System.Exception
-            Return Respuesta(ex.Message, eTipoMensaje.tInformacion)
+            Return Respuesta(ex.Message, eTipoMensaje.tError)
         End Try
 
     End Function
@@ -2176,6 +2200,7 @@ Partial Public Class Documento
 
             'ABRIMOS UNA CONEXION
             If Not Conexion() Then Return Respuesta(sError, eTipoMensaje.tError)
+            If Not LogIn(sUsuario, sPassword) Then Return Respuesta(sError, eTipoMensaje.tError)
             sLog = sLog & "Conexion OK" & vbCrLf
 
             Dim xConsecutivo As String

@@ -86,6 +86,15 @@ Public Class PruebasDocumentos
     Public Sub Un_documento_vacio_o_de_tipo_desconocido_se_rechaza()
         Rechazado(Servicio.Llamar("RecibeDocumento", "DOCUMENTO", " "), "DEBE ENVIAR UN DOCUMENTO EN FORMATO XML")
         Rechazado(Recibe("RECETA", ""), "NO SE RECONOCE EL TIPO DE DOCUMENTO RECETA")
+        'UNA EMPRESA QUE NO EXISTE: EL ERROR ES EL DE LA CONEXION
+        Rechazado(Servicio.Llamar("RecibeDocumento", "DOCUMENTO", Servicio.Documento("CLIENTE", "").Replace(Servicio.Empresa, "NOEXISTE")), "Conexion(6.07)")
+    End Sub
+
+    <Fact>
+    Public Sub Sin_la_contrasena_del_operador_no_se_procesa_ningun_documento()
+        For Each Tipo In {"ORDEN-COMPRA", "PEDIDO", "FACTURA-PEDIDO", "CLIENTE", "PRODUCTO", "TRASPASO", "TRASPASO-SERIE", "MOVIMIENTO-SERIE", "CALL_CENTER_PEDIDO", "ACTUALIZA_ORIGEN_CALL_CENTER", "FUEL-CONTROL"}
+            Rechazado(Servicio.Llamar("RecibeDocumento", "DOCUMENTO", Servicio.Documento(Tipo, "", "WEB", "Otra.2024")), "LA CONTRASEÑA DEL OPERADOR ES INCORRECTA")
+        Next
     End Sub
 
     <Fact>
@@ -127,6 +136,8 @@ Public Class PruebasDocumentos
     Public Sub Pedido_se_registra_y_CancelaDocumento_lo_cancela_una_vez()
         Dim Pd As String = Folio(Recibe("PEDIDO", "<Encabezado><IdServicio>TIENDA</IdServicio><Folio>W-10</Folio><Cliente>C001</Cliente></Encabezado>" & Lineas))
         Assert.Equal("AC|1521", String.Join("|", Servicio.Consultar("SELECT Es_Cve_Estado, Pd_Total FROM Pedido WHERE Pd_Folio = '" & Pd & "'")(0)))
+        Rechazado(Servicio.Llamar("CancelaDocumento", "DOCUMENTO", Servicio.Documento("PEDIDO", "<Encabezado><IdServicio>TIENDA</IdServicio><Folio>W-10</Folio></Encabezado>", "WEB", "Otra.2024")), "LA CONTRASEÑA DEL OPERADOR ES INCORRECTA")
+        Assert.Equal("AC", Servicio.Valor("SELECT Es_Cve_Estado FROM Pedido WHERE Pd_Folio = '" & Pd & "'"))
         Assert.Equal("SE CANCELO EL PEDIDO: " & Pd, Mensaje(Cancela("PEDIDO", "<IdServicio>TIENDA</IdServicio><Folio>W-10</Folio>")))
         Assert.Equal("CA", Servicio.Valor("SELECT Es_Cve_Estado FROM Pedido WHERE Pd_Folio = '" & Pd & "'"))
         Assert.Equal("EL PEDIDO: TIENDA, YA FUE CANCELADO", Mensaje(Cancela("PEDIDO", "<IdServicio>TIENDA</IdServicio><Folio>W-10</Folio>")))
@@ -153,6 +164,8 @@ Public Class PruebasDocumentos
         Assert.Equal("SE REGISTRO EL CLIENTE: C100", Mensaje(Recibe("CLIENTE", Doc("C100", "FERRETERIA CENTRAL"))))
         Assert.Equal("SE ACTUALIZO EL CLIENTE: C100", Mensaje(Recibe("CLIENTE", Doc("C100", "FERRETERIA CENTRAL SA"))))
         Assert.Equal("FERRETERIA CENTRAL SA", Servicio.Valor("SELECT Cl_Descripcion FROM Cliente WHERE Cl_Cve_Cliente = 'C100'"))
+        Recibe("CLIENTE", Doc("C100", "PINTURAS &amp; BARNICES &lt;PB&gt;"))
+        Assert.Equal("PINTURAS & BARNICES <PB>", Servicio.Valor("SELECT Cl_Descripcion FROM Cliente WHERE Cl_Cve_Cliente = 'C100'"))
         Rechazado(Recibe("CLIENTE", Doc("C101", "")), "EL CLIENTE DEBE TENER CLAVE Y DESCRIPCION")
         Assert.Equal(0, Cuenta("FROM Cliente WHERE Cl_Cve_Cliente = 'C101'"))
     End Sub
@@ -229,6 +242,7 @@ Public Class PruebasDocumentos
         Assert.Contains("Clave='H101'", Disponibles(2))
         Assert.Contains("Notas='DOS CAMAS'  Precio='2000'", Disponibles(2))
         Assert.Contains("NO HAY HABITACIONES DISPONIBLES", Disponibles(5))
+        Rechazado(Recibe("DISPONIBILIDAD-HABITACION", "<Encabezado><Fecha>2027-01-01</Fecha><FechaI>2027-02-30</FechaI></Encabezado>"), "Get_Disponibilidad_Habitacion()")
         Dim Rv As String = Folio(Reserva("<Linea><Habitacion>H101</Habitacion></Linea>"))
         Assert.Equal("2400", Servicio.Valor("SELECT Rv_Importe FROM Reservacion WHERE Rv_Folio = '" & Rv & "'"))
         Assert.DoesNotContain("Clave='H101'", Disponibles(2))

@@ -27,6 +27,7 @@ Public Class PruebasServicios
         PruebasDocumentos.Rechazado(r, "SALDO INSUFICIENTE")
         Assert.Equal("629", r.SelectSingleNode("/Respuesta/Mensaje/@Numero").Value)
         PruebasDocumentos.Rechazado(Movimiento("3", "1", "7"), "EL NODO TIPO SOLO PUEDE CONTENER TIPO 0 o 1")
+        PruebasDocumentos.Rechazado(Servicio.Llamar("MonederoControl", "DOCUMENTO", Servicio.Documento("MONEDERO-SALDO", "<Monedero>M001</Monedero>", "WEB", "Otra.2024")), "LA CONTRASEÑA DEL OPERADOR ES INCORRECTA")
 
         PruebasDocumentos.Aceptado(Monedero("MONEDERO-CANCELAR-PAGO-DOCUMENTO", "<Tabla>VENTA</Tabla><Documento>2</Documento>"))
         Assert.Equal("100.5", Saldo("M001"))
@@ -57,6 +58,7 @@ Public Class PruebasServicios
         Assert.Equal({"03", "04"}, {Pide("GetFolioCatalogo", Folio), Pide("GetFolioCatalogo", Folio)})
         Dim r = Servicio.Llamar("ObtieneConsecutivo", "DOCUMENTO", a & "Catalogo=''/>")
         PruebasDocumentos.Rechazado(r, "DEBE ENVIAR EL NOMBRE DEL CATALOGO")
+        PruebasDocumentos.Rechazado(Servicio.Llamar("ObtieneConsecutivo", "DOCUMENTO", "<Documento Usuario='WEB' Password='Otra.2024' Catalogo='REMISION'/>"), "LA CONTRASEÑA DEL OPERADOR ES INCORRECTA")
         Assert.Equal("604", r.SelectSingleNode("/Respuesta/Mensaje/@Numero").Value)
     End Sub
 
@@ -67,6 +69,7 @@ Public Class PruebasServicios
         PruebasDocumentos.Aceptado(r)
         Assert.Contains("Folio='OP1'", PruebasDocumentos.Mensaje(r))
         Assert.Contains("SgComentario='LLAMAR AL CLIENTE'", PruebasDocumentos.Mensaje(r))
+        Assert.Contains("SgComentario='SIN FECHA'", PruebasDocumentos.Mensaje(r))
         PruebasDocumentos.Rechazado(Crm("Otra.2024"), "LA CONTRASEÑA DEL VENDEDOR ES INCORRECTA")
     End Sub
 
@@ -79,7 +82,12 @@ Public Class PruebasServicios
             Assert.Contains("<Print>Virtual</Print>", Envoltura.DocumentElement.InnerText)
         End Using
         Servicio.Llamar("RecibeDocumento", "DOCUMENTO", Servicio.Documento("FACTURA", "<Encabezado><Serie>A</Serie><Cliente>C001</Cliente></Encabezado><Detalle><Linea><Producto>P001</Producto><Cantidad>1</Cantidad><Precio>10</Precio></Linea></Detalle>"))
-        Dim r = Servicio.Llamar("ImprimirFormato", "Usuario", "WEB", "Password", "Web.2024", "Empresa", Servicio.Empresa, "Formato", "FACTURA", "Parametros", "A000000001", "Impresora", "Virtual", "Laser", "SI")
+        Dim Imprimir = Function(Password As String, Empresa As String) Servicio.Llamar("ImprimirFormato", "Usuario", "WEB", "Password", Password, "Empresa", Empresa, "Formato", "FACTURA", "Parametros", "A000000001", "Impresora", "Virtual", "Laser", "SI")
+        PruebasDocumentos.Rechazado(Imprimir("Otra.2024", Servicio.Empresa), "LA CONTRASEÑA DEL OPERADOR ES INCORRECTA")
+        Assert.Equal("|NO", String.Join("|", Servicio.Consultar("SELECT Fc_Impresora, Fc_Impreso FROM Factura_Encabezado WHERE Fc_Folio = 'A000000001'")(0)))
+        'UNA BASE SIN FACTURAS: EL ERROR DE LA BASE SE RECHAZA
+        PruebasDocumentos.Rechazado(Imprimir("Web.2024", "Seguridad"), "Factura_Encabezado")
+        Dim r = Imprimir("Web.2024", Servicio.Empresa)
         Assert.Equal("EL DOCUMENTO A000000001, SE ENVIO CORRECTAMENTE", PruebasDocumentos.Mensaje(r))
         Assert.Equal("Virtual|NO", String.Join("|", Servicio.Consultar("SELECT Fc_Impresora, Fc_Impreso FROM Factura_Encabezado WHERE Fc_Folio = 'A000000001'")(0)))
     End Sub

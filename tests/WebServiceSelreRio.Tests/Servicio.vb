@@ -15,6 +15,8 @@ Public Class Servicio
             {"Seguridad", {"seguridad.sql"}}, {Empresa, {"empresa.sql", "selrerio.sql"}}})
         'EL SEGUIMIENTO DEL CRM ES DE HOY
         Ejecutar(Empresa, "INSERT INTO Seguimiento_CRM VALUES ('OPORTUNIDAD', 'OP1', 'E1', 'LLAMAR AL CLIENTE', '" & Format(Today, "yyyy-MM-dd") & "', 'AC')")
+        'UNO SIN FECHA CUENTA COMO DE HOY
+        Ejecutar(Empresa, "INSERT INTO Seguimiento_CRM VALUES ('OPORTUNIDAD', 'OP1', 'E1', 'SIN FECHA', NULL, 'AC')")
     End Sub
 
     ''' <summary>Filas de una consulta en la base de la empresa.</summary>

@@ -17,7 +17,7 @@ Namespace formapagoPRO
             Return Suma(Monedero, eTipo.tIngreso) - Suma(Monedero, eTipo.tEgreso)
         End Function
 
-        Public Function Aplicar_Pago_WS(Monedero As String, Tabla As String, Documento As String, Fecha As Date, Referencia As String, Importe As Single, Tipo As eTipo, Comentario As String) As Boolean
+        Public Function Aplicar_Pago_WS(Monedero As String, Tabla As String, Documento As String, Fecha As Date, Referencia As String, Importe As Double, Tipo As eTipo, Comentario As String) As Boolean
             Try
                 If Not Activo(Monedero) Then Return False
                 If Tipo = eTipo.tEgreso AndAlso Get_Saldo_Monedero_WS(Monedero) < CDec(Importe) Then Return Rechazo(629, "SALDO INSUFICIENTE EN EL MONEDERO: " & Monedero)
