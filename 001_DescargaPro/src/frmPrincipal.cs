@@ -41,6 +41,7 @@ namespace DescargaPro
 
                 FtpWebResponse Rsp = (FtpWebResponse)Ftp.GetResponse();
                 long Tam = Rsp.ContentLength;
+                Rsp.Close();
                 return Tam;
             }
             catch (Exception Ex)
@@ -154,7 +155,7 @@ namespace DescargaPro
                                 fs.Write(buffer, 0, bytes);
 
                                 // Report some progress.
-                                Parcial = Parcial + (bytes / 1024);
+                                Parcial = Parcial + (bytes / 1024.0);
                                 bytes = sr.Read(buffer, 0, buffLength);
                                 Application.DoEvents();
                             }
@@ -463,7 +464,7 @@ namespace DescargaPro
             string[] TiposCampo;
             string[] linea;
             SqlDataReader myReader;
-            StreamReader sr;
+            StreamReader sr = null;
             int i;
             int x;
             int z;
@@ -659,6 +660,10 @@ namespace DescargaPro
                 Global.sError = "Line_Insert_x_Line(" + Parcial + ") - " + Ex.Message;
                 return false;
             }
+            finally
+            {
+                if (sr != null) { sr.Close(); }
+            }
         }
 
         // Obtiene el tipo de campo de la tabla
@@ -705,8 +710,8 @@ namespace DescargaPro
 
         private bool Modificar(string sPath)
         {
-            StreamReader sr;
-            StreamWriter sw;
+            StreamReader sr = null;
+            StreamWriter sw = null;
             string[] lineas;
             int i;
 
@@ -750,10 +755,17 @@ namespace DescargaPro
                 Global.sError = Ex.Message;
                 return false;
             }
+            finally
+            {
+                if (sr != null) { sr.Close(); }
+                if (sw != null) { sw.Close(); }
+            }
         }
 
         private bool Modificar_Linea(string sPath)
         {
+            StreamReader sr = null;
+            StreamWriter sw = null;
             try
             {
                 if (File.Exists(sPath) == false)
@@ -762,9 +774,9 @@ namespace DescargaPro
                     return false;
                 }
 
-                string PathDestiny = sPath.Replace(".txt", "_tmp.txt");
-                StreamReader sr = new StreamReader(@sPath, System.Text.Encoding.Default);
-                StreamWriter sw = new StreamWriter(@PathDestiny, false, System.Text.Encoding.Default);
+                string PathDestiny = sPath + "_tmp";
+                sr = new StreamReader(@sPath, System.Text.Encoding.Default);
+                sw = new StreamWriter(@PathDestiny, false, System.Text.Encoding.Default);
 
                 string linea;
                 Total = 0;
@@ -807,6 +819,11 @@ namespace DescargaPro
             {
                 Global.sError = Ex.Message;
                 return false;
+            }
+            finally
+            {
+                if (sr != null) { sr.Close(); }
+                if (sw != null) { sw.Close(); }
             }
         }
 
