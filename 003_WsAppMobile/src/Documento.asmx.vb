@@ -148,9 +148,11 @@ Salir:
             Call Cerrar_Conexion(True)
 
         Catch ex As SqlException
+            Call Cerrar_Conexion(True)
             nError = 101
             JsonString = RespuestaJSON("GetListaBD(); " & ex.Message, eTipoMensaje.tError, nError)
         Catch ex As Exception
+            Call Cerrar_Conexion(True)
             nError = 100
             JsonString = RespuestaJSON("GetListaBD(); " & ex.Message, eTipoMensaje.tError, nError)
         End Try
@@ -246,6 +248,7 @@ Salir:
                     nError = 3000
                     sError = "SINACCESO"
                 End If
+                Call Cerrar_Conexion(True)
                 JsonString = RespuestaJSON(sError, eTipoMensaje.tError, nError)
                 GoTo Salir
             End If
@@ -267,6 +270,7 @@ Salir:
             JsonString = RespuestaJSON(sError, eTipoMensaje.tInformacion, nError, oList)
 
         Catch ex As Exception
+            Call Cerrar_Conexion(True)
             nError = 100
             JsonString = RespuestaJSON("GetListaBD(); " & ex.Message, eTipoMensaje.tError, nError)
         End Try
@@ -362,6 +366,7 @@ Salir:
                     nError = 3000
                     sError = "SINACCESO"
                 End If
+                Call Cerrar_Conexion(True)
                 JsonString = RespuestaJSON(sError, eTipoMensaje.tError, nError)
                 GoTo Salir
             End If
@@ -383,6 +388,7 @@ Salir:
             JsonString = RespuestaJSON(sError, eTipoMensaje.tInformacion, nError, oList)
 
         Catch ex As Exception
+            Call Cerrar_Conexion(True)
             nError = 100
             JsonString = RespuestaJSON("GetDisponibilidadProducto(); " & ex.Message, eTipoMensaje.tError, nError)
         End Try
@@ -467,6 +473,7 @@ Salir:
                     nError = 3000
                     sError = "SINACCESO"
                 End If
+                Call Cerrar_Conexion(True)
                 JsonString = RespuestaJSON(sError, eTipoMensaje.tError, nError)
                 GoTo Salir
             End If
@@ -488,6 +495,7 @@ Salir:
             JsonString = RespuestaJSON(sError, eTipoMensaje.tInformacion, nError, oList)
 
         Catch ex As Exception
+            Call Cerrar_Conexion(True)
             nError = 100
             JsonString = RespuestaJSON("GetListaAutorizaciones(); " & ex.Message, eTipoMensaje.tError, nError)
         End Try
@@ -583,6 +591,7 @@ Salir:
                     nError = 3000
                     sError = "SINACCESO"
                 End If
+                Call Cerrar_Conexion(True)
                 JsonString = RespuestaJSON(sError, eTipoMensaje.tError, nError)
                 GoTo Salir
             End If
@@ -601,6 +610,7 @@ Salir:
             JsonString = RespuestaJSON(IIf(Autorizado, "AUTORIZADO", "CANCELADO"), eTipoMensaje.tInformacion, nError)
 
         Catch ex As Exception
+            Call Cerrar_Conexion(True)
             nError = 100
             JsonString = RespuestaJSON("Autorizar(); " & ex.Message, eTipoMensaje.tError, nError)
         End Try

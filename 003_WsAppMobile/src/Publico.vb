@@ -1,16 +1,17 @@
 Imports ADODB
 Module Publico
 
-    Public oVariables As Object
-    Public oConexion As Connection
-    Public SQL As String
-    Public sError As String
-    Public nError As Long
-    Public scnBaseSeguridad As String
-    Public sEmpresaActual As String
-    Public sOperadorActual As String
-    Private Paso As Single
-    Private sLog As String
+    'El estado de la sesion es de cada hilo: dos peticiones al mismo tiempo no se lo pisan
+    <ThreadStatic> Public oVariables As Object
+    <ThreadStatic> Public oConexion As Connection
+    <ThreadStatic> Public SQL As String
+    <ThreadStatic> Public sError As String
+    <ThreadStatic> Public nError As Long
+    <ThreadStatic> Public scnBaseSeguridad As String
+    <ThreadStatic> Public sEmpresaActual As String
+    <ThreadStatic> Public sOperadorActual As String
+    <ThreadStatic> Private Paso As Single
+    <ThreadStatic> Private sLog As String
     Public Function Conexion(Server As String, BaseApp As String) As Boolean
 
         Dim SesionID As Long
@@ -229,6 +230,7 @@ Module Publico
             End If
 
             If Not oVariables Is Nothing Then
+                If Not oVariables.Conexion Is Nothing Then oVariables.Conexion.Close()
                 oVariables = Nothing
             End If
 
@@ -260,6 +262,7 @@ Module Publico
 
                 'Obtener ID de Login
                 LoginKey = GetDBKey("LOGIN", 10)
+                If LoginKey = "" Then Return False
 
                 SQL = ""
                 SQL = SQL & "INSERT INTO Login( "
@@ -300,6 +303,8 @@ Module Publico
             Return True
 
         Catch ex As Exception
+            nError = 100
+            sError = "ERP_Login(); " & ex.Message
             Return False
         End Try
 
@@ -602,9 +607,15 @@ Module Publico
 
     Public Function GetDBKey(ByVal Fl_Tabla As String, Optional Longitud As Integer = 10) As String
 
+        Dim bTransaccion As Boolean
+
         Try
             Dim oRs As ADODB.Recordset
             Dim Fl_Folio As Double
+
+            'El incremento y la lectura del folio van en una transaccion: otra peticion no lee el mismo valor
+            oVariables.Conexion.BeginTrans()
+            bTransaccion = True
 
             'Acceder al folio de la Tabla
             SQL = "SELECT Fl_Folio FROM Folio WHERE Fl_Tabla = '" & Replace(Fl_Tabla, "'", "''") & "'"
@@ -634,14 +645,17 @@ Module Publico
             End If
 
             oRs = Nothing
+            oVariables.Conexion.CommitTrans()
 
             Return Fl_Folio.ToString
 
         Catch s2 As SqlClient.SqlException
+            If bTransaccion Then oVariables.Conexion.RollbackTrans()
             nError = 101
             sError = "GetDBKey() - " & s2.Message
             Return ""
         Catch ex2 As Exception
+            If bTransaccion Then oVariables.Conexion.RollbackTrans()
             nError = 100
             sError = "GetDBKey() - " & ex2.Message
             Return ""

@@ -20,6 +20,12 @@ Public Class Pruebas
         Return Entorno.Consultar(Base, Sql)(0)(0)
     End Function
 
+    ''' <summary>Conexiones abiertas (ESTABLISHED) hacia el SQL stand-in desde cualquier proceso de la máquina.</summary>
+    Private Shared Function ConexionesAbiertas() As Integer
+        Dim Puerto As String = ":" & CInt(Environment.GetEnvironmentVariable("SQLSTUB_PUERTO")).ToString("X4")
+        Return IO.File.ReadAllLines("/proc/net/tcp").Skip(1).Select(Function(l) l.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)).Count(Function(c) c(2).EndsWith(Puerto) AndAlso c(3) = "01")
+    End Function
+
     <Fact>
     Public Sub M1_GetListaBD_lista_las_empresas()
         Dim r = Entorno.Llamar("GetListaBD", "ServerName", Entorno.Servidor)
@@ -59,6 +65,20 @@ Public Class Pruebas
         r = Pedir("GetListaProducto", "MOVIL_NORTE", "VENDEDOR", "Ventas.2024", "Producto", "ZAPATO")
         Esperar("ACEPTADO", 3002, r)
         Assert.Equal("EOF", r("Mensaje"))
+
+        'LA BUSQUEDA, ACEPTADA O CON LA CONTRASEÑA EQUIVOCADA, NO DEJA CONEXIONES ABIERTAS
+        Dim Antes As Integer = ConexionesAbiertas()
+        For i As Integer = 1 To 3
+            Pedir("GetListaProducto", "MOVIL_NORTE", "VENDEDOR", "Ventas.2024", "Producto", "TORNILLO")
+            Esperar("RECHAZADO", 2203, Pedir("GetListaProducto", "MOVIL_NORTE", "VENDEDOR", "Otra.2024", "Producto", "TORNILLO"))
+        Next
+        Assert.InRange(ConexionesAbiertas(), 0, Antes)
+
+        'DOS EMPRESAS AL MISMO TIEMPO: CADA PETICION CONTESTA CON LA SUYA
+        Dim Buscar = Function(Empresa As String) Enumerable.Range(1, 10).Select(Function(i) Pedir("GetListaProducto", Empresa, "ADMIN", "Admin.2024", "Producto", "TORNILLO")("Numero").ToString()).ToList()
+        Dim Norte = Threading.Tasks.Task.Run(Function() Buscar("MOVIL_NORTE")), Sur = Threading.Tasks.Task.Run(Function() Buscar("MOVIL_SUR"))
+        Assert.All(Norte.Result, Sub(n) Assert.Equal("3001", n))
+        Assert.All(Sur.Result, Sub(n) Assert.Equal("3002", n))
     End Sub
 
     <Fact>
@@ -70,6 +90,13 @@ Public Class Pruebas
         Dim Existencias = CType(p("Existecia"), ArrayList).Cast(Of Dictionary(Of String, Object)).Select(
             Function(e) String.Join("|", e("SucursalCve"), e("SucursalDesc"), e("AlmacenCve"), e("AlmacenDesc"), CDbl(e("Cantidad")).ToString(Globalization.CultureInfo.InvariantCulture)))
         Assert.Equal({"01|MATRIZ|01|GENERAL|150.5", "02|SUCURSAL SUR|01|GENERAL SUR|30"}, Existencias)
+
+        'EL INICIO DE SESION RECHAZADO NO DEJA LA CONEXION ABIERTA
+        Dim Antes As Integer = ConexionesAbiertas()
+        For i As Integer = 1 To 3
+            Esperar("RECHAZADO", 2203, Pedir("GetDisponibilidadProducto", "MOVIL_NORTE", "ADMIN", "Otra.2024", "CveProducto", "P001"))
+        Next
+        Assert.InRange(ConexionesAbiertas(), 0, Antes)
     End Sub
 
     <Theory>
