@@ -13,13 +13,13 @@ trap terminar EXIT
 
 compilar() { dotnet build "$1" -c Release -nologo -v q -clp:ErrorsOnly || { echo "FALLO LA COMPILACION: $1"; exit 1; }; }
 compilar stubs/SqlServer
-compilar 001_DescargaPro/src
+compilar DescargaPro
 compilar tests/DescargaPro.Tests
 compilar stubs/ERP/ComponentesPRO
 compilar stubs/ERP/Cargar
-compilar 003_WsAppMobile/src
+compilar WsAppMobile
 compilar tests/WsAppMobile.Tests
-compilar 002_WebServiceSelreRio/src
+compilar WebServiceSelreRio
 compilar tests/WebServiceSelreRio.Tests
 
 # SQL Server stand-in propio de las pruebas
@@ -40,8 +40,8 @@ sleep 1
 
 # Servicios web bajo nginx + fastcgi-mono-server4, contra el SQL stand-in de las pruebas
 export WEB_DIR=$TMP/web
-cp -r 003_WsAppMobile/src "$TMP/movil"
-cp -r 002_WebServiceSelreRio/src "$TMP/selrerio"
+cp -r WsAppMobile "$TMP/movil"
+cp -r WebServiceSelreRio "$TMP/selrerio"
 sed -i "s/127.0.0.1,1433\"/127.0.0.1,$SQLSTUB_PUERTO\"/" "$TMP/selrerio/Web.config"
 trap 'stubs/web/detener.sh movil; stubs/web/detener.sh selrerio; terminar' EXIT
 stubs/web/iniciar.sh "$TMP/movil" 8181 movil || exit 1

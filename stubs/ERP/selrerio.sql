@@ -1,5 +1,5 @@
 -- Esquema de la base de datos de una empresa del ERP (stand-in), parte de WebServiceSelreRio: las tablas y
--- columnas que nombran 002_WebServiceSelreRio (Documento.asmx.vb, Documentos.vb) y sus stand-ins en
+-- columnas que nombran WebServiceSelreRio (Documento.asmx.vb, Documentos.vb) y sus stand-ins en
 -- ComponentesPRO (funcionesPRO, CatalogosPro, ventasPRO, comprasPRO, pedidosPRO, callcenterPedidoPro,
 -- traspasoPRO, movPRO, hoteleriaPRO, formapagoPRO). Se corre después de empresa.sql en la base de la empresa.
 -- Lotes separados por GO. Estados (Es_Cve_Estado): AC activo, CA cancelado, CE cerrado, BA baja, PXA por autorizar.

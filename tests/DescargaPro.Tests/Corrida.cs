@@ -13,7 +13,7 @@ namespace DescargaPro.Tests
 {
     public class Corrida : IDisposable
     {
-        public static readonly string Programa = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../001_DescargaPro/src/bin/Release/net48"));
+        public static readonly string Programa = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../DescargaPro/bin/Release/net48"));
         public const string Sellos = "no_serie|fec_inicial_cert|fec_final_cert|RFC|edo_certificado|\r\n00001000000100000001|2011-04-05 17:56:04|2015-04-05 17:56:04|AAA010101AAA|A|\r\n\r\n00001000000100000002|2012-01-01 00:00:00|2016-01-01 00:00:00|BBB020202BB2|R\r\n  \r\n";
         public const string Folios = "RFC|NoAprobacion|AnoAprobacion|Serie|FolioInicial|FolioFinal|\n\nCCC030303CC3|12345|2010|A|1|500|\nDDD040404DD4|67890|2011|B|501|1000\n";
 
