@@ -1,4 +1,4 @@
-// Pruebas de los trabajos de DescargaPro (D1-D11): cada una corre DescargaPro.exe con su Config.ini,
+// Pruebas de DescargaPro: cada una corre DescargaPro.exe con su Config.ini,
 // contra el stand-in de SQL Server (SQLSTUB_PUERTO) y un servidor FTP o HTTP propio, bajo DISPLAY.
 using System;
 using System.IO;
@@ -47,7 +47,7 @@ namespace DescargaPro.Tests
             Assert.Equal(2m, Convert.ToDecimal(la[1][1]));
         }
 
-        // D5: el archivo descargado queda sin lineas en blanco ni separador final
+        // El archivo descargado queda sin lineas en blanco ni separador final
         static void Limpio(Corrida c)
         {
             string[] l = File.ReadAllLines(Path.Combine(c.Descargas, "Sat_Sellos.txt"));
@@ -55,7 +55,7 @@ namespace DescargaPro.Tests
             Assert.All(l, x => Assert.False(x.EndsWith("|") || x.Trim() == ""));
         }
 
-        // D2, D3, D5 (linea por linea), D6, D11; la segunda corrida encuentra la base y omite las tablas recien cargadas (D8)
+        // Descarga por FTP, limpieza y carga linea por linea con su bitacora; la segunda corrida encuentra la base y omite las tablas recien cargadas
         [Fact]
         public void Ftp_Carga_Linea_Por_Linea_Y_Segunda_Corrida()
         {
@@ -82,7 +82,7 @@ namespace DescargaPro.Tests
             }
         }
 
-        // D4 por HTTP, D5 con el archivo completo (MODIFICAR=0) y D7 con BULK INSERT
+        // Descarga por HTTP, limpieza del archivo completo (MODIFICAR=0) y carga con BULK INSERT
         [Fact]
         public void Http_Carga_Por_Bulk_Insert()
         {
@@ -101,7 +101,7 @@ namespace DescargaPro.Tests
             }
         }
 
-        // D4: SOLO-PROCESAR=SI no descarga, procesa lo que ya esta en la carpeta
+        // SOLO-PROCESAR=SI no descarga, procesa lo que ya esta en la carpeta
         [Fact]
         public void Solo_Procesar_No_Descarga()
         {
@@ -120,7 +120,7 @@ namespace DescargaPro.Tests
             }
         }
 
-        // D8: archivos sin tabla, prefijo o separador se omiten; una descarga fallida se registra y no toca la tabla
+        // Archivos sin tabla, prefijo o separador se omiten; una descarga fallida se registra y no toca la tabla
         [Fact]
         public void Errores_De_Configuracion_Y_Descarga()
         {
@@ -146,11 +146,11 @@ namespace DescargaPro.Tests
             }
         }
 
-        // D1: sin servidor ni contraseña pide la configuracion; cancelada termina, aceptada la guarda y sigue
+        // Sin servidor ni contraseña pide la configuracion; cancelada termina, aceptada la guarda y sigue
         [Fact]
         public void Dialogo_De_Primera_Configuracion()
         {
-            using (Corrida c = new Corrida("D1"))
+            using (Corrida c = new Corrida("CONFIG"))
             {
                 c.Config(null, "SOLO-PROCESAR=SI\r\nFTP-SERVER=ftp://127.0.0.1/\r\nCARPETA-DESCARGA=" + c.Descargas + "\r\n" + Archivos, false);
                 var p = c.Iniciar();
@@ -177,11 +177,11 @@ namespace DescargaPro.Tests
             }
         }
 
-        // D9: sin servidor FTP ni carpeta de descarga pide la configuracion y la corrida sigue con lo capturado
+        // Sin servidor FTP ni carpeta de descarga pide la configuracion y la corrida sigue con lo capturado
         [Fact]
         public void Dialogo_Sin_Servidor_FTP()
         {
-            using (Corrida c = new Corrida("D9"))
+            using (Corrida c = new Corrida("SINFTP"))
             {
                 string ftp = c.Servir("ftp", "Sat_Sellos.txt", Corrida.Sellos, "Sat_Folios_CFD.txt", Corrida.Folios);
                 c.Config(null, Metodo("LINEA", "1"));
@@ -226,11 +226,11 @@ namespace DescargaPro.Tests
             Corrida.Xdo("mousemove", "60", Y, "click", "1");
         }
 
-        // D10: en la bandeja, doble clic y Restaurar muestran la ventana; Salir la cierra y cancela la descarga en curso
+        // En la bandeja, doble clic y Restaurar muestran la ventana; Salir la cierra y cancela la descarga en curso
         [Fact]
         public void Bandeja_Restaurar_Y_Salir()
         {
-            using (Corrida c = new Corrida("D10"))
+            using (Corrida c = new Corrida("BANDEJA"))
             {
                 string http = "http://127.0.0.1:" + c.Python("-c \"import http.server,time\n" +
                     "class H(http.server.BaseHTTPRequestHandler):\n" +

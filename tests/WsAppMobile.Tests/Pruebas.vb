@@ -1,4 +1,4 @@
-' Pruebas de los trabajos de WsAppMobile (M1-M6) contra el servicio arrancado, como lo llama la aplicación
+' Pruebas de WsAppMobile contra el servicio arrancado, como lo llama la aplicación
 ' móvil, leyendo la respuesta JSON y las tablas del ERP.
 Public Class Pruebas
     Implements IClassFixture(Of Entorno)
@@ -27,7 +27,7 @@ Public Class Pruebas
     End Function
 
     <Fact>
-    Public Sub M1_GetListaBD_lista_las_empresas()
+    Public Sub GetListaBD_lista_las_empresas()
         Dim r = Entorno.Llamar("GetListaBD", "ServerName", Entorno.Servidor)
         Esperar("ACEPTADO", 3001, r)
         Assert.Equal({"MOVIL_CENTRO", "MOVIL_NORTE", "MOVIL_SUR"}, Lista(r).Select(Function(e) e("Nombre").ToString()))
@@ -35,7 +35,7 @@ Public Class Pruebas
     End Sub
 
     <Fact>
-    Public Sub M2_Login_autoriza_al_operador()
+    Public Sub Login_autoriza_al_operador()
         Dim r = Pedir("Login", "MOVIL_NORTE", "ADMIN", "Admin.2024")
         Esperar("ACEPTADO", 3000, r)
         Assert.Equal("AUTORIZADO", r("Mensaje"))
@@ -47,12 +47,12 @@ Public Class Pruebas
     <InlineData("MOVIL_SUR", "VENDEDOR", "Ventas.2024", 104)>
     <InlineData("MOVIL_CENTRO", "ADMIN", "Admin.2024", 103)>
     <InlineData("MOVIL_NORTE", "ADMIN", "", 2101)>
-    Public Sub M2_Login_rechaza(Empresa As String, Usuario As String, Password As String, Numero As Integer)
+    Public Sub Login_rechaza(Empresa As String, Usuario As String, Password As String, Numero As Integer)
         Esperar("RECHAZADO", Numero, Pedir("Login", Empresa, Usuario, Password))
     End Sub
 
     <Fact>
-    Public Sub M3_GetListaProducto_busca_por_descripcion_y_cierra_la_sesion()
+    Public Sub GetListaProducto_busca_por_descripcion_y_cierra_la_sesion()
         Dim r = Pedir("GetListaProducto", "MOVIL_NORTE", "VENDEDOR", "Ventas.2024", "Producto", "TORNILLO")
         Esperar("ACEPTADO", 3001, r)
         Assert.Equal({"P001", "P002"}, Lista(r).Select(Function(p) p("Clave").ToString()))
@@ -82,7 +82,7 @@ Public Class Pruebas
     End Sub
 
     <Fact>
-    Public Sub M4_GetDisponibilidadProducto_da_existencias_por_sucursal_y_almacen()
+    Public Sub GetDisponibilidadProducto_da_existencias_por_sucursal_y_almacen()
         Dim r = Pedir("GetDisponibilidadProducto", "MOVIL_NORTE", "ADMIN", "Admin.2024", "CveProducto", "P001")
         Esperar("ACEPTADO", 3001, r)
         Dim p = Lista(r).Single()
@@ -104,7 +104,7 @@ Public Class Pruebas
     <InlineData("GASTO_REGISTRO", "GASTO_REGISTRO:GR-1")>
     <InlineData("CHEQUE", "CHEQUE:CH-1")>
     <InlineData("", "CHEQUE:CH-1 GASTO_REGISTRO:GR-1 ORDEN_COMPRA:OC-1 ORDEN_COMPRA:OC-2")>
-    Public Sub M5_GetListaAutorizaciones_lista_los_documentos_por_autorizar(Tabla As String, Esperados As String)
+    Public Sub GetListaAutorizaciones_lista_los_documentos_por_autorizar(Tabla As String, Esperados As String)
         Dim r = Pedir("GetListaAutorizaciones", "MOVIL_SUR", "ADMIN", "Admin.2024", "Tabla", Tabla)
         Esperar("ACEPTADO", 3001, r)
         Assert.Equal(Esperados, String.Join(" ", Lista(r).Select(Function(a) a("Tabla") & ":" & a("Documento"))))
@@ -115,7 +115,7 @@ Public Class Pruebas
     <InlineData("VENDEDOR", "Ventas.2024", "ORDEN_COMPRA", 3000)>
     <InlineData("COMPRADOR", "Compras.2024", "ORDEN_COMPRA", 105)>
     <InlineData("VENDEDOR", "Ventas.2024", "", 3000)>
-    Public Sub M5_GetListaAutorizaciones_rechaza_sin_permiso_o_restriccion(Usuario As String, Password As String, Tabla As String, Numero As Integer)
+    Public Sub GetListaAutorizaciones_rechaza_sin_permiso_o_restriccion(Usuario As String, Password As String, Tabla As String, Numero As Integer)
         Esperar("RECHAZADO", Numero, Pedir("GetListaAutorizaciones", "MOVIL_NORTE", Usuario, Password, "Tabla", Tabla))
     End Sub
 
@@ -126,7 +126,7 @@ Public Class Pruebas
     <InlineData("GASTO_REGISTRO", "GR-C1", False, "CA")>
     <InlineData("CHEQUE", "CH-T1", True, "AC")>
     <InlineData("CHEQUE", "CH-C1", False, "CA")>
-    Public Sub M6_Autorizar_autoriza_o_cancela(Tabla As String, Documento As String, Autorizado As Boolean, Estado As String)
+    Public Sub Autorizar_autoriza_o_cancela(Tabla As String, Documento As String, Autorizado As Boolean, Estado As String)
         Dim r = Pedir("Autorizar", "MOVIL_NORTE", "ADMIN", "Admin.2024", "Tabla", Tabla, "Documento", Documento, "Autorizado", Autorizado.ToString())
         Esperar("ACEPTADO", 3000, r)
         Assert.Equal(If(Autorizado, "AUTORIZADO", "CANCELADO"), r("Mensaje"))
@@ -136,7 +136,7 @@ Public Class Pruebas
     End Sub
 
     <Fact>
-    Public Sub M6_Autorizar_cheque_paga_su_gasto_por_comprobar()
+    Public Sub Autorizar_cheque_paga_su_gasto_por_comprobar()
         Esperar("ACEPTADO", 3000, Pedir("Autorizar", "MOVIL_NORTE", "ADMIN", "Admin.2024", "Tabla", "CHEQUE", "Documento", "CH-A1", "Autorizado", "true"))
         Assert.Equal("AC", Valor("MOVIL_NORTE", "SELECT Es_Cve_Estado FROM Cheque WHERE Ch_Folio = 'CH-A1'"))
         Assert.Equal("PA", Valor("MOVIL_NORTE", "SELECT Es_Cve_Estado FROM Gasto_x_Comprobar WHERE Gc_Folio = 'GC-1'"))
@@ -146,7 +146,7 @@ Public Class Pruebas
     <InlineData("CH-X1", "AC", "CON ESTADO AC")>
     <InlineData("CH-N1", "PXA", "NO REQUIERE AUTORIZACION")>
     <InlineData("CH-NO", Nothing, "NO SE ENCONTRO EL DOCUMENTO")>
-    Public Sub M6_Autorizar_rechaza_el_cheque_y_deshace_la_transaccion(Documento As String, Estado As String, Mensaje As String)
+    Public Sub Autorizar_rechaza_el_cheque_y_deshace_la_transaccion(Documento As String, Estado As String, Mensaje As String)
         Dim r = Pedir("Autorizar", "MOVIL_NORTE", "ADMIN", "Admin.2024", "Tabla", "CHEQUE", "Documento", Documento, "Autorizado", "true")
         Esperar("RECHAZADO", 2300, r)
         Assert.Contains(Mensaje, r("Mensaje").ToString())
