@@ -80,7 +80,7 @@ namespace DescargaPro
                 }
             }
 
-            Clases.Global.Var = new Clases.Conexion();
+            Clases.Global.Conexion = new Clases.Conexion();
 
             bool bEjecutar = true;
 
@@ -117,7 +117,7 @@ namespace DescargaPro
                     {
                         bool bContinue = true;
 
-                        if ((!Clases.Global.Var.Iniciar()))
+                        if (!Clases.Global.Conexion.Iniciar())
                         {
                             bContinue = false;
                         }
@@ -131,11 +131,11 @@ namespace DescargaPro
                         {
                             n = n + 1;
 
-                            if ((n == 3))
+                            if (n == 3)
                             {
-                                if (Clases.Global.Var.sError != "")
+                                if (Clases.Global.Conexion.sError != "")
                                 {
-                                    Clases.Global.Genera_Log("ERROR: " + Clases.Global.Var.sError, 0);
+                                    Clases.Global.Genera_Log("ERROR: " + Clases.Global.Conexion.sError, 0);
                                 }
 
                                 break;

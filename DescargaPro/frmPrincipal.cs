@@ -389,14 +389,14 @@ namespace DescargaPro
 
             try
             {
-                using (Global.Var.Conn = new SqlConnection(Global.STRING_CON))
+                using (Global.Conexion.Conn = new SqlConnection(Global.STRING_CON))
                 {
-                    Global.Var.Conn.Open();
+                    Global.Conexion.Conn.Open();
 
                     try
                     {
-                        Global.Var.Execute = new SqlCommand("TRUNCATE TABLE " + Tabla, Global.Var.Conn);
-                        Global.Var.Execute.ExecuteNonQuery();
+                        Global.Conexion.Comando = new SqlCommand("TRUNCATE TABLE " + Tabla, Global.Conexion.Conn);
+                        Global.Conexion.Comando.ExecuteNonQuery();
 
                         Query = "";
                         Query += "BULK INSERT " + Tabla + " ";
@@ -408,15 +408,15 @@ namespace DescargaPro
                         Query += "    FIRSTROW = 2 ";
                         Query += ") ";
 
-                        Global.Var.Execute = new SqlCommand(Query, Global.Var.Conn);
-                        Global.Var.Execute.CommandTimeout = 0;
-                        Global.Var.Execute.ExecuteNonQuery();
+                        Global.Conexion.Comando = new SqlCommand(Query, Global.Conexion.Conn);
+                        Global.Conexion.Comando.CommandTimeout = 0;
+                        Global.Conexion.Comando.ExecuteNonQuery();
 
                         Query = "";
                         Query += "SELECT COUNT(*) as Total FROM " + Tabla + " ";
-                        Global.Var.Execute = new SqlCommand(Query, Global.Var.Conn);
-                        Global.Var.Execute.CommandTimeout = 0;
-                        myReader = Global.Var.Execute.ExecuteReader();
+                        Global.Conexion.Comando = new SqlCommand(Query, Global.Conexion.Conn);
+                        Global.Conexion.Comando.CommandTimeout = 0;
+                        myReader = Global.Conexion.Comando.ExecuteReader();
                         myReader.Read();
                         TotalFilas = myReader.GetValue(0);
 
@@ -437,9 +437,9 @@ namespace DescargaPro
                         Query += "    " + (SizeFile / 1024) + " ";
                         Query += ")";
 
-                        Global.Var.Execute = new SqlCommand(Query, Global.Var.Conn);
-                        Global.Var.Execute.Parameters.AddWithValue("@Tabla", Tabla);
-                        Global.Var.Execute.ExecuteNonQuery();
+                        Global.Conexion.Comando = new SqlCommand(Query, Global.Conexion.Conn);
+                        Global.Conexion.Comando.Parameters.AddWithValue("@Tabla", Tabla);
+                        Global.Conexion.Comando.ExecuteNonQuery();
                     }
                     catch (Exception Ex)
                     {
@@ -515,16 +515,16 @@ namespace DescargaPro
                 }
 
 
-                using (Global.Var.Conn = new SqlConnection(Global.STRING_CON))
+                using (Global.Conexion.Conn = new SqlConnection(Global.STRING_CON))
                 {
-                    Global.Var.Conn.Open();
+                    Global.Conexion.Conn.Open();
                     try
                     {
-                        Global.Var.Execute = new SqlCommand("TRUNCATE TABLE " + Tabla, Global.Var.Conn);
-                        Global.Var.Execute.ExecuteNonQuery();
+                        Global.Conexion.Comando = new SqlCommand("TRUNCATE TABLE " + Tabla, Global.Conexion.Conn);
+                        Global.Conexion.Comando.ExecuteNonQuery();
 
-                        Global.Var.Execute = new SqlCommand("SET DATEFORMAT YMD", Global.Var.Conn);
-                        Global.Var.Execute.ExecuteNonQuery();
+                        Global.Conexion.Comando = new SqlCommand("SET DATEFORMAT YMD", Global.Conexion.Conn);
+                        Global.Conexion.Comando.ExecuteNonQuery();
 
                         while (!sr.EndOfStream)
                         {                         
@@ -546,10 +546,10 @@ namespace DescargaPro
                             }
 
                             Query2 = "";
-                            Global.Var.Execute = new SqlCommand("", Global.Var.Conn);
+                            Global.Conexion.Comando = new SqlCommand("", Global.Conexion.Conn);
                             for (i = 0; i < EncabezadosArchivo.Length; i++)
                             {
-                                Global.Var.Execute.Parameters.AddWithValue("@p" + i, linea[i].Trim());
+                                Global.Conexion.Comando.Parameters.AddWithValue("@p" + i, linea[i].Trim());
                                 switch (TiposCampo[i])
                                 {
                                     case "nvarchar":
@@ -611,17 +611,17 @@ namespace DescargaPro
                             }
                             Query2 += ") ";
                             Query2 = Query + Query2;
-                            Global.Var.Execute.CommandText = Query2;
+                            Global.Conexion.Comando.CommandText = Query2;
 
-                            Global.Var.Execute.ExecuteNonQuery();
+                            Global.Conexion.Comando.ExecuteNonQuery();
                             Parcial++;
                         }
 
                         Query = "";
                         Query += "SELECT COUNT(*) as Total FROM " + Tabla + " ";
-                        Global.Var.Execute = new SqlCommand(Query, Global.Var.Conn);
-                        Global.Var.Execute.CommandTimeout = 0;
-                        myReader = Global.Var.Execute.ExecuteReader();
+                        Global.Conexion.Comando = new SqlCommand(Query, Global.Conexion.Conn);
+                        Global.Conexion.Comando.CommandTimeout = 0;
+                        myReader = Global.Conexion.Comando.ExecuteReader();
                         myReader.Read();
                         TotalFilas = myReader.GetValue(0);
 
@@ -642,9 +642,9 @@ namespace DescargaPro
                         Query += "    " + (SizeFile / 1024) + " ";
                         Query += ")";
 
-                        Global.Var.Execute = new SqlCommand(Query, Global.Var.Conn);
-                        Global.Var.Execute.Parameters.AddWithValue("@Tabla", Tabla);
-                        Global.Var.Execute.ExecuteNonQuery();
+                        Global.Conexion.Comando = new SqlCommand(Query, Global.Conexion.Conn);
+                        Global.Conexion.Comando.Parameters.AddWithValue("@Tabla", Tabla);
+                        Global.Conexion.Comando.ExecuteNonQuery();
                     }
                     catch (Exception Ex)
                     {
@@ -832,7 +832,7 @@ namespace DescargaPro
             if (Procesando == true)
             {
                 Tiempo.Interval = 100;
-                this.pbSELRERIO.Image = (this.ListaP.Images["Img" + iGiros.ToString() + ".bmp"]);
+                this.pbSELRERIO.Image = this.ListaP.Images["Img" + iGiros.ToString() + ".bmp"];
                 if (!Global.Cancelar)
                 {
 
@@ -885,9 +885,9 @@ namespace DescargaPro
 
             try
             {
-                using (Global.Var.Conn = new SqlConnection(Global.STRING_CON))
+                using (Global.Conexion.Conn = new SqlConnection(Global.STRING_CON))
                 {
-                    Global.Var.Conn.Open();
+                    Global.Conexion.Conn.Open();
                     Query = "";
 
                     Query += "SELECT * ";
@@ -895,9 +895,9 @@ namespace DescargaPro
                     Query += "WHERE La_Tabla = @La_Tabla AND ";
                     Query += "    DATEDIFF(HOUR,La_Fecha,GETDATE()) < 12 ";
 
-                    Global.Var.Execute = new SqlCommand(Query, Global.Var.Conn);
-                    Global.Var.Execute.Parameters.AddWithValue("@La_Tabla", La_Tabla);
-                    myReader = Global.Var.Execute.ExecuteReader();
+                    Global.Conexion.Comando = new SqlCommand(Query, Global.Conexion.Conn);
+                    Global.Conexion.Comando.Parameters.AddWithValue("@La_Tabla", La_Tabla);
+                    myReader = Global.Conexion.Comando.ExecuteReader();
                     if (myReader.Read())
                     {
                         myReader.Close();

@@ -7,7 +7,7 @@ namespace DescargaPro.Clases
     public class Conexion
     {
         public SqlConnection Conn;
-        public SqlCommand Execute;
+        public SqlCommand Comando;
         public bool TransIniciada;
         public string sError;
 

@@ -29,7 +29,7 @@ namespace DescargaPro.Clases
         public static bool OK;
         public static bool Cancelar = false;
         public static List<Archivos> Coleccion;
-        public static Clases.Conexion Var;
+        public static Clases.Conexion Conexion;
         public static string STRING_CON;
 
         public const string SQL_LA = @"   CREATE TABLE [Log_Actualizacion] (        [La_ID] Numeric(18,0) NOT NULL IDENTITY(1,1),        [La_Tabla] Nvarchar(50) NOT NULL,        [La_Fecha] Datetime NOT NULL,        [La_Total_Registros] DECIMAL(18,9) NOT NULL,        [La_Size_Archivo] DECIMAL(18,9) NOT NULL,    Constraint [PK_Log_Actualizacion] Primary Key  ([La_ID])    )    Create Index [Ix_Log_Actualizacion_Tabla]  ON [Log_Actualizacion] ([La_Tabla] )     Create Index [Ix_Log_Actualizacion_Fecha]  ON [Log_Actualizacion] ([La_Fecha] )     Create Index [Ix_Log_Actualizacion_Tabla_Fecha]  ON [Log_Actualizacion] ([La_Tabla],[La_Fecha] )  ";
@@ -101,71 +101,71 @@ namespace DescargaPro.Clases
                     return false;
                 }
 
-                Var.Conn = null;
+                Conexion.Conn = null;
 
-                using (Var.Conn = new SqlConnection(STRING_CON))
+                using (Conexion.Conn = new SqlConnection(STRING_CON))
                 {
-                    Var.Conn.Open();
-                    Var.Execute = new SqlCommand("USE master", Var.Conn);
-                    Var.Execute.ExecuteNonQuery();
+                    Conexion.Conn.Open();
+                    Conexion.Comando = new SqlCommand("USE master", Conexion.Conn);
+                    Conexion.Comando.ExecuteNonQuery();
 
-                    Var.Execute = new SqlCommand("SELECT null FROM sys.databases WHERE name = @name", Var.Conn);
-                    Var.Execute.Parameters.AddWithValue("@name", CON_DATABASE);
-                    SqlDataReader dr = Var.Execute.ExecuteReader();
+                    Conexion.Comando = new SqlCommand("SELECT null FROM sys.databases WHERE name = @name", Conexion.Conn);
+                    Conexion.Comando.Parameters.AddWithValue("@name", CON_DATABASE);
+                    SqlDataReader dr = Conexion.Comando.ExecuteReader();
 
                     if (!dr.Read())
                     {
                         dr.Close();
-                        Var.Execute = new SqlCommand("CREATE DATABASE [" + CON_DATABASE.Replace("]", "]]") + "]", Var.Conn);
-                        Var.Execute.ExecuteNonQuery();
+                        Conexion.Comando = new SqlCommand("CREATE DATABASE [" + CON_DATABASE.Replace("]", "]]") + "]", Conexion.Conn);
+                        Conexion.Comando.ExecuteNonQuery();
                     }
 
                     dr.Close();
 
-                    SqlTransaction objTran = Var.Conn.BeginTransaction(IsolationLevel.RepeatableRead);
+                    SqlTransaction objTran = Conexion.Conn.BeginTransaction(IsolationLevel.RepeatableRead);
 
                     try
                     {
-                        Var.Execute = new SqlCommand("USE [" + CON_DATABASE.Replace("]", "]]") + "]", Var.Conn, objTran);
-                        Var.Execute.ExecuteNonQuery();
+                        Conexion.Comando = new SqlCommand("USE [" + CON_DATABASE.Replace("]", "]]") + "]", Conexion.Conn, objTran);
+                        Conexion.Comando.ExecuteNonQuery();
 
-                        Var.Execute = new SqlCommand("SELECT null FROM sys.objects WHERE name = 'Sat_Sellos' and Type = 'U'", Var.Conn, objTran);
-                        SqlDataReader drSS = Var.Execute.ExecuteReader();
+                        Conexion.Comando = new SqlCommand("SELECT null FROM sys.objects WHERE name = 'Sat_Sellos' and Type = 'U'", Conexion.Conn, objTran);
+                        SqlDataReader drSS = Conexion.Comando.ExecuteReader();
 
                         if (!drSS.Read())
                         {
                             drSS.Close();
-                            Var.Execute = new SqlCommand(SQL_SS, Var.Conn, objTran);
-                            Var.Execute.ExecuteNonQuery();
+                            Conexion.Comando = new SqlCommand(SQL_SS, Conexion.Conn, objTran);
+                            Conexion.Comando.ExecuteNonQuery();
                         }
 
                         drSS.Close();
 
-                        Var.Execute = new SqlCommand("SELECT null FROM sys.objects WHERE name = 'Sat_Folios_CFD' and Type = 'U'", Var.Conn, objTran);
-                        SqlDataReader drSFC = Var.Execute.ExecuteReader();
+                        Conexion.Comando = new SqlCommand("SELECT null FROM sys.objects WHERE name = 'Sat_Folios_CFD' and Type = 'U'", Conexion.Conn, objTran);
+                        SqlDataReader drSFC = Conexion.Comando.ExecuteReader();
 
                         if (!drSFC.Read())
                         {
                             drSFC.Close();
-                            Var.Execute = new SqlCommand(SQL_SFC, Var.Conn, objTran);
-                            Var.Execute.ExecuteNonQuery();
+                            Conexion.Comando = new SqlCommand(SQL_SFC, Conexion.Conn, objTran);
+                            Conexion.Comando.ExecuteNonQuery();
                         }
 
                         drSFC.Close();
 
-                        Var.Execute = new SqlCommand("SELECT null FROM sys.objects WHERE name = 'Log_Actualizacion' and Type = 'U'", Var.Conn, objTran);
-                        SqlDataReader drLA = Var.Execute.ExecuteReader();
+                        Conexion.Comando = new SqlCommand("SELECT null FROM sys.objects WHERE name = 'Log_Actualizacion' and Type = 'U'", Conexion.Conn, objTran);
+                        SqlDataReader drLA = Conexion.Comando.ExecuteReader();
 
                         if (!drLA.Read())
                         {
                             drLA.Close();
-                            Var.Execute = new SqlCommand(SQL_LA, Var.Conn, objTran);
-                            Var.Execute.ExecuteNonQuery();
+                            Conexion.Comando = new SqlCommand(SQL_LA, Conexion.Conn, objTran);
+                            Conexion.Comando.ExecuteNonQuery();
                         }
 
                         drLA.Close();
                         objTran.Commit();
-                        Var.Conn.Close();
+                        Conexion.Conn.Close();
                         return true;
                     }
                     catch (Exception ex1)
