@@ -309,7 +309,7 @@ Module Autorizaciones
         Dim dFecha_Cheque As Date
         Dim bFirme As Boolean
         Dim lbTransaccion As Boolean = False
-        Dim sSQL As String
+        Dim sCxp_Folio As String
         Dim sCve_Gasto As String
         Dim dFecha_Ini As Date
         Dim oGasto As Object
@@ -510,11 +510,11 @@ Module Autorizaciones
                                         Return False
                                     End If
                                     ' Obteniendo los datos del Cheque_x_aplicar
-                                    sSQL = Existe_Clave("Cheque_x_Aplicar", "Ch_Folio", sDocumento, "Cxp_Folio", "")
+                                    sCxp_Folio = Existe_Clave("Cheque_x_Aplicar", "Ch_Folio", sDocumento, "Cxp_Folio", "")
                                     ' Actualizando el gasto por comprobar
                                     SQL = "UPDATE Gasto_x_Comprobar " & _
                                         "SET Es_Cve_Estado = 'PA' " & _
-                                        "WHERE Gc_Folio = '" & Sql_Texto(sSQL) & "'"
+                                        "WHERE Gc_Folio = '" & Sql_Texto(sCxp_Folio) & "'"
                                     oVariables.Conexion.Execute(SQL)
                                     SQL = "UPDATE Cheque SET Es_Cve_Estado = '" & "AC" & "' " & _
                                         "WHERE Ch_Folio = '" & Sql_Texto(sDocumento) & "'"

@@ -682,7 +682,7 @@ Salir:
             End Select
 
             Dim js As New JavaScriptSerializer()
-            JsonString = js.Serialize(oRespuesta).ToString
+            JsonString = js.Serialize(oRespuesta)
             RespuestaJSON = JsonString
 
         Catch ex As Exception
@@ -695,7 +695,7 @@ Salir:
             End With
 
             Dim js As New JavaScriptSerializer()
-            JsonString = js.Serialize(oRespuesta).ToString
+            JsonString = js.Serialize(oRespuesta)
             RespuestaJSON = JsonString
 
         End Try
